@@ -413,19 +413,4 @@ Partial Public Class frmMain
         GoAndCheckForData_Routine1 = cntCallsFound
     End Function
 
-    ''' <summary>
-    ''' Resolves src to DND_EVENTS\&lt;src&gt;.txt, for example "201" becomes DND_EVENTS\201.txt.
-    ''' Returns Nothing when the resolved file's folder is not exactly DND_EVENTS, such as for
-    ''' "..\x" or "a\b". The folder comparison ignores case.
-    ''' </summary>
-    Private Function GetDndEventFilePath(ByVal src As String) As String
-        Dim baseDir As String = System.IO.Path.GetFullPath(Application.StartupPath & "\DND_EVENTS\")
-        Dim fullPath As String = System.IO.Path.GetFullPath(baseDir & src & ".txt")
-        Dim parentDir As String = System.IO.Path.GetDirectoryName(fullPath)
-        If parentDir Is Nothing OrElse Not String.Equals(parentDir.TrimEnd("\"c), baseDir.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase) Then
-            Return Nothing
-        End If
-        Return fullPath
-    End Function
-
 End Class

@@ -116,7 +116,7 @@ Partial Public Class frmMain
                 If (ds.Tables("GetDataFromPBX").Rows.Count > 0) Then
                     i = ds.Tables("GetDataFromPBX").Rows.Count
                     UpdateScreenText("Found " & i.ToString & " calls", True)
-                    For x = 0 To i - 1
+                    For x As Integer = 0 To i - 1
                         Dim statusOK As Boolean = True
                         Dim tempstr As String = ""
                         If (ds.Tables("GetDataFromPBX").Columns.Count >= 10) Then

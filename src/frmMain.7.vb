@@ -17,7 +17,7 @@ Partial Public Class frmMain
         ' again. It is only kept out of the file if its ID and DatetimeOfCall both match an entry
         ' still held in Checklist_Working.
         Dim iCnt As Integer = 0
-        Dim tmpSt As String = ""
+        Dim tmpstr As String = ""
         Dim tmpSQL As String = ""
         Dim oConn As New MySqlConnection
         Dim oCmd As New MySqlCommand
@@ -362,7 +362,7 @@ Partial Public Class frmMain
         ' Same flow as Routine 8, for a table keyed by unique_id. The filter is > instead of >=,
         ' so the last collected row is not fetched again. DatetimeOfCall comes from starttime.
         Dim iCnt As Integer = 0
-        Dim tmpSt As String = ""
+        Dim tmpstr As String = ""
         Dim tmpSQL As String = ""
         Dim oConn As New MySqlConnection
         Dim oCmd As New MySqlCommand
