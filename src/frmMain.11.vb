@@ -95,6 +95,9 @@ Partial Public Class frmMain
                 Else
                     UpdateScreenText("Processing Paused: " & TheConnection.CanProcess, True)
                     Application.Exit()
+                    ' Nothing more runs in this tick: under Mono a DoEvents after Exit takes the quit
+                    ' message, and the process would stay in its message loop with no window.
+                    Exit Sub
                 End If
             Else
                 UpdateScreenText("Problem With DB Settings", True)

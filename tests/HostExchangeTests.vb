@@ -1,0 +1,75 @@
+Public Class HostExchangeTests
+    Private Shared Function Heartbeat(f As CalteRen.frmMain, dayCode As Integer, folder As String) As String
+        File.WriteAllText(Path.Combine(Dir, "man_dbtofile.tis"), "DRANOLIA,HB," & dayCode & "," & folder & "\")
+        CallPrivate(f, "tmrHB_Tick", f, EventArgs.Empty)
+        Return CType(GetPrivate(f, "tsDranoliaHB"), ToolStripStatusLabel).Text
+    End Function
+
+    <Fact>
+    Public Sub HeartbeatIsAcceptedOnlyWithTheDayCodeAndFolder()
+        CleanFolder()
+        Dim f As New CalteRen.frmMain()
+        f.TheConnection.CanProcess = "YES"
+        Dim today = CInt(Now.DayOfWeek) + 89
+        Assert.StartsWith("HB Received", Heartbeat(f, today, Dir))
+        Assert.Equal("YES", f.TheConnection.CanProcess)
+        Assert.True(File.Exists(Path.Combine(Dir, "w_db_hb.wes")))
+        Assert.False(File.Exists(Path.Combine(Dir, "man_dbtofile.tis")))
+        Assert.Equal("Invalid Heartbeat", Heartbeat(f, today + 1, Dir))
+        Assert.Equal("Heartbeat not received", f.TheConnection.CanProcess)
+        Assert.Equal("Invalid Heartbeat", Heartbeat(f, today, Dir & "x"))
+        Assert.Equal("Heartbeat not received", f.TheConnection.CanProcess)
+        f.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub DataCheckWithoutHeartbeatPausesAndRunsNoRoutine()
+        CleanFolder()
+        WriteSettings(3, "3306", "pbx", "cdr", "u", "p")
+        Dim f = StartMain()
+        Try
+            f.TheConnection.CanProcess = "Heartbeat not received"
+            CallPrivate(f, "tmrdatacheck_Tick", f, EventArgs.Empty)
+            Assert.EndsWith("Processing Paused: Heartbeat not received", CType(GetPrivate(f, "lblStatus"), Label).Text)
+            Assert.False(File.Exists("w_db_Lastid.tis"))
+        Finally
+            StopMain(f)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub HandOverAndSavedStateSurviveARestart()
+        CleanFolder()
+        Dim tmp = Path.Combine(Dir, "w_db_DatabaseCDR.tmp"), tis = Path.Combine(Dir, "w_db_DatabaseCDR.tis")
+        Dim f As New CalteRen.frmMain()
+        File.WriteAllText(tmp, "a")
+        CallPrivate(f, "CheckForFileMoving")
+        Assert.Equal("a", File.ReadAllText(tis))
+        File.WriteAllText(tmp, "b")
+        CallPrivate(f, "CheckForFileMoving")
+        Assert.Equal("a", File.ReadAllText(tis))
+        Assert.True(File.Exists(tmp))
+
+        f.TheConnection.LastCollectedValue = "2041"
+        For Each added In {Now, Now.AddMinutes(-5)}
+            f.Checklist_Working.Add(New CalteRen.frmMain.DuplicateChecking With {.uniqueid = added.Minute.ToString, .DatetimeOfCall = Now.Date, .CompleteRec = "x,y", .DateAdded = added})
+        Next
+        CallPrivate(f, "Save_TempData")
+        f.TheConnection.LastCollectedValue = "ab12"
+        CallPrivate(f, "Save_TempData")
+        Assert.Equal("2041", File.ReadAllText("w_db_Lastid.tis"))
+        f.Dispose()
+
+        File.AppendAllText(Path.Combine(Dir, "LastData.tis"), "only|three|fields" & vbCrLf)
+        WriteSettings(3, "3306", "pbx", "cdr", "u", "p")
+        Dim g = StartMain()
+        Try
+            Assert.Equal(2, g.Checklist_Working.Count)
+            Assert.True(g.Checklist_Working(0).DateAdded < g.Checklist_Working(1).DateAdded)
+            Assert.Equal("x,y", g.Checklist_Working(0).CompleteRec)
+            Assert.Equal("2041", g.TheConnection.LastCollectedValue)
+        Finally
+            StopMain(g)
+        End Try
+    End Sub
+End Class
