@@ -19,6 +19,15 @@ Partial Public Class frmMain
         Dim DbAdapter As New MySqlDataAdapter
         Dim DStemp As New DataSet
 
+        ' With no watermark yet, collection starts from the table's highest id, as routine 12 does.
+        If TheConnection.LastCollectedValue = "-1" Or TheConnection.LastCollectedValue.Trim = "" Then
+            Dim strNewID As String = R13_TryGetLastIDFromDB()
+            If strNewID <> "" Then
+                TheConnection.LastCollectedValue = strNewID
+                Save_TempData()
+            End If
+        End If
+
         Dim work_cmdOffset As String = TheConnection.LastCollectedValue
 
         qu = "SELECT cdr_cleaned.id, cdr_cleaned.uid, DATE_FORMAT(cdr_cleaned.Datetime,'%Y-%m-%d %H:%i:%S') Datetime, "

@@ -168,7 +168,7 @@ Partial Public Class frmMain
                         Try
                             Dim ArrofTenents() As String = Tenents.Split(CType(",", Char))
 
-                            If UBound(ArrofTenents) >= 1 Then
+                            If UBound(ArrofTenents) >= 0 Then
                                 For PosWork As Integer = 0 To UBound(ArrofTenents)
                                     AllowedTenents.Add(CInt(ArrofTenents(PosWork).Trim()))
 

@@ -43,17 +43,86 @@ Public Module Harness
         Return target.GetType().GetProperty(name, Flags).GetValue(target)
     End Function
 
-    ''' <summary>Creates frmMain and runs its Load handler, as the start does.</summary>
+    ''' <summary>The program's default forms (My.Forms): frmAbout and frmDebug read frmMain there.</summary>
+    Public ReadOnly Property DefaultForms As Object
+        Get
+            Dim myProject = GetType(CalteRen.frmMain).Assembly.GetType("CalteRen.My.MyProject")
+            Return myProject.GetProperty("Forms", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        End Get
+    End Property
+
+    Public Function DefaultForm(name As String) As Form
+        Return CType(DefaultForms.GetType().GetProperty(name).GetValue(DefaultForms), Form)
+    End Function
+
+    ''' <summary>Creates the default frmMain and runs its Load handler, as the start does.</summary>
     Public Function StartMain() As CalteRen.frmMain
-        Dim f As New CalteRen.frmMain()
+        Dim f = CType(DefaultForm("frmMain"), CalteRen.frmMain)
         CallPrivate(f, "frmMain_Load", f, EventArgs.Empty)
         Return f
     End Function
 
-    ''' <summary>Closes the form's one-copy semaphore, so the next test can start the program again.</summary>
+    ''' <summary>Closes the one-copy semaphore and drops the default frmMain, so the next test can start again.</summary>
     Public Sub StopMain(f As CalteRen.frmMain)
         Dim s = CType(GetPrivate(f, "TheFirstSemaphore"), Threading.Semaphore)
         If s IsNot Nothing Then s.Close()
-        f.Dispose()
+        DefaultForms.GetType().GetProperty("frmMain").SetValue(DefaultForms, Nothing)
     End Sub
+
+    ''' <summary>Runs the data-check tick with its query due, and returns every line written so far.</summary>
+    Public Function Poll(f As CalteRen.frmMain) As List(Of String)
+        Heartbeat(f, CInt(Now.DayOfWeek) + 89, Dir)
+        f.TheConnection.nextquerydatetime = Now.AddSeconds(-1)
+        CallPrivate(f, "tmrdatacheck_Tick", f, EventArgs.Empty)
+        Return Collected()
+    End Function
+
+    ''' <summary>Writes man_dbtofile.tis as the host does and runs the heartbeat tick; returns the status bar's heartbeat text.</summary>
+    Public Function Heartbeat(f As CalteRen.frmMain, dayCode As Integer, folder As String) As String
+        File.WriteAllText(Path.Combine(Dir, "man_dbtofile.tis"), "DRANOLIA,HB," & dayCode & "," & folder & "\")
+        CallPrivate(f, "tmrHB_Tick", f, EventArgs.Empty)
+        Return CType(GetPrivate(f, "tsDranoliaHB"), ToolStripStatusLabel).Text
+    End Function
+
+    ''' <summary>The lines handed on (w_db_DatabaseCDR.tis) and still waiting (.tmp).</summary>
+    Public Function Collected() As List(Of String)
+        Dim lines As New List(Of String)
+        For Each ext In {".tis", ".tmp"}
+            Dim p = Path.Combine(Dir, "w_db_DatabaseCDR" & ext)
+            If File.Exists(p) Then lines.AddRange(File.ReadAllLines(p))
+        Next
+        Return lines
+    End Function
+
+    ''' <summary>Runs SQL as MariaDB's root through its command-line client.</summary>
+    Public Sub MariaDb(sql As String)
+        RunTool("mariadb", "", sql)
+    End Sub
+
+    ''' <summary>Runs SQL as PostgreSQL's superuser through psql.</summary>
+    Public Sub Postgres(sql As String)
+        RunTool("runuser", "-u postgres -- psql -v ON_ERROR_STOP=1 -q", sql)
+    End Sub
+
+    Private Sub RunTool(tool As String, args As String, input As String)
+        Dim psi As New ProcessStartInfo(tool, args) With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
+        Using p = Process.Start(psi)
+            p.StandardInput.Write(input)
+            p.StandardInput.Close()
+            Dim err = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New Exception(tool & ": " & err)
+        End Using
+    End Sub
+
+    ''' <summary>Makes a MariaDB database anew with the given tables, for the user calteren (password secret).</summary>
+    Public Sub NewMariaDb(db As String, tables As String)
+        MariaDb("DROP DATABASE IF EXISTS `" & db & "`; CREATE DATABASE `" & db & "`; " &
+                "CREATE USER IF NOT EXISTS 'calteren'@'%' IDENTIFIED BY 'secret'; GRANT ALL ON *.* TO 'calteren'@'%'; USE `" & db & "`; " & tables)
+    End Sub
+
+    ''' <summary>A date and time the given number of minutes before now.</summary>
+    Public Function Ago(minutes As Double) As String
+        Return Now.AddMinutes(-minutes).ToString("yyyy-MM-dd HH:mm:ss")
+    End Function
 End Module

@@ -1,10 +1,4 @@
 Public Class HostExchangeTests
-    Private Shared Function Heartbeat(f As CalteRen.frmMain, dayCode As Integer, folder As String) As String
-        File.WriteAllText(Path.Combine(Dir, "man_dbtofile.tis"), "DRANOLIA,HB," & dayCode & "," & folder & "\")
-        CallPrivate(f, "tmrHB_Tick", f, EventArgs.Empty)
-        Return CType(GetPrivate(f, "tsDranoliaHB"), ToolStripStatusLabel).Text
-    End Function
-
     <Fact>
     Public Sub HeartbeatIsAcceptedOnlyWithTheDayCodeAndFolder()
         CleanFolder()
