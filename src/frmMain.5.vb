@@ -337,7 +337,6 @@ Partial Public Class frmMain
                                     ' empty catch.
                                     TheConnection.LastCollectedValue = CInt(nDuplicateRecord.uniqueid) - 5
                                     WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                                    TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
                                 Catch ex As Exception
                                 End Try
@@ -387,8 +386,7 @@ Partial Public Class frmMain
                                     ' the startup folder. ASCII encoding turns any non-ASCII
                                     ' character into "?".
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\" & "w_db_DatabaseCDR.tmp", completestring & vbCrLf, True, System.Text.Encoding.ASCII)
-                                    ' CallCount is incremented here and also when the resume point
-                                    ' is updated.
+                                    ' A call is counted once, when its line is written.
                                     TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
 

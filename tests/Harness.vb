@@ -100,8 +100,8 @@ Public Module Harness
     End Sub
 
     ''' <summary>Runs SQL as PostgreSQL's superuser through psql.</summary>
-    Public Sub Postgres(sql As String)
-        RunTool("runuser", "-u postgres -- psql -v ON_ERROR_STOP=1 -q", sql)
+    Public Sub Postgres(db As String, sql As String)
+        RunTool("runuser", "-u postgres -- psql -v ON_ERROR_STOP=1 -q -d " & db, sql)
     End Sub
 
     Private Sub RunTool(tool As String, args As String, input As String)
