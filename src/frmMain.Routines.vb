@@ -471,7 +471,6 @@ Partial Public Class frmMain
                                     TheConnection.LastCollectedValue = DTDateTime.ToString("yyyy-MM-dd HH:mm:ss")
                                     WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
 
-                                    TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
                                 Catch ex As Exception
                                 End Try
