@@ -52,7 +52,6 @@ Partial Class frmPassword
         Me.ControlBox = False
         Me.Controls.Add(Me.btnOK)
         Me.Controls.Add(Me.txtPassword)
-        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Name = "frmPassword"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Password"

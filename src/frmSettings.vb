@@ -304,6 +304,17 @@ Public Class frmSettings
 
     End Sub
 
+    Private Sub btnClear_Click(sender As Object, e As EventArgs) Handles btnClear.Click
+        txtDatabaseIp.Text = ""
+        txtportnumber.Text = ""
+        txtdatabasename.Text = ""
+        txttablename.Text = ""
+        txtusername.Text = ""
+        txtpassword.Text = ""
+        txtGmt.Text = ""
+        txtDisplayName.Text = ""
+    End Sub
+
     Private Sub txtDatabaseIp_Enter(sender As Object, e As EventArgs) Handles txtDatabaseIp.Enter
         txtDatabaseIp.BackColor = Color.White
     End Sub

@@ -1,7 +1,7 @@
 Public Class frmSuper
     ''' <summary>
     ''' Restores each checkbox from whether its marker file exists in the current working directory.
-    ''' Setting Checked here raises the CheckedChanged handlers, which create the same file again.
+    ''' Setting Checked here raises the CheckedChanged handlers, which leave an existing file as it is.
     ''' </summary>
     Private Sub frmSuper_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If IO.File.Exists("w_db_DTFormat.tis") Then
@@ -63,7 +63,7 @@ Public Class frmSuper
     End Sub
 
     Private Sub chkBoxSuper2_CheckedChanged(sender As Object, e As EventArgs) Handles chkBoxSuper2.CheckedChanged
-        If chkBoxSuper2.Checked Then
+        If chkBoxSuper2.Checked And Not IO.File.Exists("w_db_WinAu.tis") Then
             IO.File.Create("w_db_WinAu.tis").Close()
         End If
         If chkBoxSuper2.Checked = False Then
@@ -74,7 +74,7 @@ Public Class frmSuper
     End Sub
 
     Private Sub chkBoxSuper3_CheckedChanged(sender As Object, e As EventArgs) Handles chkBoxSuper3.CheckedChanged
-        If chkBoxSuper3.Checked Then
+        If chkBoxSuper3.Checked And Not IO.File.Exists("UseAllFields.txt") Then
             IO.File.Create("UseAllFields.txt").Close()
         End If
         If chkBoxSuper3.Checked = False Then
@@ -85,7 +85,7 @@ Public Class frmSuper
     End Sub
 
     Private Sub chkBoxSuper4_CheckedChanged(sender As Object, e As EventArgs) Handles chkBoxSuper4.CheckedChanged
-        If chkBoxSuper4.Checked Then
+        If chkBoxSuper4.Checked And Not IO.File.Exists("BICOM.txt") Then
             IO.File.Create("BICOM.txt").Close()
         End If
         If chkBoxSuper4.Checked = False Then
@@ -96,7 +96,7 @@ Public Class frmSuper
     End Sub
 
     Private Sub chkBoxSuper5_CheckedChanged(sender As Object, e As EventArgs) Handles chkBoxSuper5.CheckedChanged
-        If chkBoxSuper5.Checked Then
+        If chkBoxSuper5.Checked And Not IO.File.Exists("w_DontLookForNewTable.tis") Then
             IO.File.Create("w_DontLookForNewTable.tis").Close()
         End If
         If chkBoxSuper5.Checked = False Then
@@ -132,7 +132,7 @@ Public Class frmSuper
     End Sub
 
     Private Sub chkBoxSuper7_CheckedChanged(sender As Object, e As EventArgs) Handles chkBoxSuper7.CheckedChanged
-        If chkBoxSuper7.Checked Then
+        If chkBoxSuper7.Checked And Not IO.File.Exists("MustUseDebug.tis") Then
             IO.File.Create("MustUseDebug.tis").Close()
         End If
         If chkBoxSuper7.Checked = False Then

@@ -55,10 +55,10 @@ Public Module Harness
         Return CType(DefaultForms.GetType().GetProperty(name).GetValue(DefaultForms), Form)
     End Function
 
-    ''' <summary>Creates the default frmMain and runs its Load handler, as the start does.</summary>
+    ''' <summary>Shows the default frmMain, whose Load handler starts the program, as the start does.</summary>
     Public Function StartMain() As CalteRen.frmMain
         Dim f = CType(DefaultForm("frmMain"), CalteRen.frmMain)
-        CallPrivate(f, "frmMain_Load", f, EventArgs.Empty)
+        f.Show()
         Return f
     End Function
 
@@ -66,7 +66,12 @@ Public Module Harness
     Public Sub StopMain(f As CalteRen.frmMain)
         Dim s = CType(GetPrivate(f, "TheFirstSemaphore"), Threading.Semaphore)
         If s IsNot Nothing Then s.Close()
-        DefaultForms.GetType().GetProperty("frmMain").SetValue(DefaultForms, Nothing)
+        DropDefault("frmMain")
+    End Sub
+
+    ''' <summary>Disposes a default form, so the next use makes a new one.</summary>
+    Public Sub DropDefault(name As String)
+        DefaultForms.GetType().GetProperty(name).SetValue(DefaultForms, Nothing)
     End Sub
 
     ''' <summary>Runs the data-check tick with its query due, and returns every line written so far.</summary>
@@ -125,4 +130,19 @@ Public Module Harness
     Public Function Ago(minutes As Double) As String
         Return Now.AddMinutes(-minutes).ToString("yyyy-MM-dd HH:mm:ss")
     End Function
+
+    ''' <summary>Runs act on the open form of the given type once it shows, from inside its modal loop.</summary>
+    Public Sub WhenShown(typeName As String, act As Action(Of Form))
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each fm As Form In Application.OpenForms
+                                   If fm.GetType().Name = typeName AndAlso fm.Visible Then
+                                       t.Stop()
+                                       act(fm)
+                                       Return
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+    End Sub
 End Module
