@@ -66,4 +66,21 @@ Public Class HostExchangeTests
             StopMain(g)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub DataCheckScrubsCallsEightHoursOlderThanTheNewest()
+        CleanFolder()
+        WriteSettings(0, "3306", "pbx", "cdr", "u", "p")
+        Dim f = StartMain()
+        Try
+            For Each hours In {-9, 0}
+                f.Checklist_Working.Add(New CalteRen.frmMain.DuplicateChecking With {.uniqueid = hours.ToString, .DatetimeOfCall = Now.AddHours(hours), .CompleteRec = "r", .DateAdded = Now.AddMinutes(hours)})
+            Next
+            Poll(f)
+            Assert.Equal("0", f.Checklist_Working.Single().uniqueid)
+            Assert.Single(File.ReadAllLines(Path.Combine(Dir, "LastData.tis")))
+        Finally
+            StopMain(f)
+        End Try
+    End Sub
 End Class
