@@ -325,10 +325,7 @@ Partial Public Class frmMain
             UpdateScreenText("Problem getting data from MyPBX - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Threading.Thread.Sleep(1000)
             WriteToDebug("Problem getting data from Yaestar - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message)
-            ' Returning 0 from this String function gives the caller "0" on a connection failure.
-            ' A missing or null MAX(id) gives "" instead, since a DBNull converts to an empty
-            ' string.
-            Return 0
+            Return ""
         End Try
         Try
             If DStemp.Tables("GetDataFromPBX").Rows.Count > 0 Then

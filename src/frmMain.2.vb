@@ -100,7 +100,7 @@ Partial Public Class frmMain
 
         conn.ConnectionString = strCstr
         ' The password is masked before the connection string reaches the debug log.
-        WriteToDebug(conn.ConnectionString.Replace("; Pwd=" & TheConnection.password.ToString, "; Pwd=*****"))
+        WriteToDebug(strCstr.Replace("; Pwd=" & TheConnection.password.ToString, "; Pwd=*****"))
 
 
         cmd_MY.CommandText = Str

@@ -107,9 +107,10 @@ Partial Public Class frmMain
 
         ' The 90-second connection timeout is fixed. The 15-second default, or the value from
         ' SQLConnection.txt, sets only the command timeout.
-        conn.ConnectionString = "Server='" & TheConnection.IPAddress.ToString() & "'; Port=" & TheConnection.Port.ToString() & "; Database=" & TheConnection.dbName.ToString() & "; Uid=" & TheConnection.UserName.ToString() & "; Pwd=" & TheConnection.password.ToString() & "; Connection Timeout=90; "
+        Dim ConnString As String = "Server='" & TheConnection.IPAddress.ToString() & "'; Port=" & TheConnection.Port.ToString() & "; Database=" & TheConnection.dbName.ToString() & "; Uid=" & TheConnection.UserName.ToString() & "; Pwd=" & TheConnection.password.ToString() & "; Connection Timeout=90; "
+        conn.ConnectionString = ConnString
         ' This appends on every run, with the password replaced by asterisks before writing.
-        My.Computer.FileSystem.WriteAllText("w_Connectionstring.txt", "Connect:" & conn.ConnectionString.Replace("Pwd=" & TheConnection.password.ToString() & ";", "Pwd=****;") & vbCrLf, True)
+        My.Computer.FileSystem.WriteAllText("w_Connectionstring.txt", "Connect:" & ConnString.Replace("Pwd=" & TheConnection.password.ToString() & ";", "Pwd=****;") & vbCrLf, True)
 
         comm.CommandText = SQL
         comm.Parameters.AddWithValue("@LastCollected", TheConnection.LastCollectedValue.ToString())

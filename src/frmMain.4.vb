@@ -51,13 +51,14 @@ Partial Public Class frmMain
         sqlc &= " order by AcctId "
 
         WriteToDebug("SQL:" & sqlc)
-        sqlcon.ConnectionString = "Server='" & TheConnection.IPAddress.ToString & "'; " & _
+        Dim ConnString As String = "Server='" & TheConnection.IPAddress.ToString & "'; " & _
                 "Port=" & TheConnection.Port.ToString.ToString & "; " & _
                 "Database=" & TheConnection.dbName.ToString & "; " & _
                 "Uid=" & TheConnection.UserName.ToString & "; " & _
                 "Pwd=" & TheConnection.password.ToString & "; Connection Timeout=90; "
+        sqlcon.ConnectionString = ConnString
         ' Only the exact "Pwd=<password>;" text is masked before the connection string is logged.
-        My.Computer.FileSystem.WriteAllText("w_Connectionstring.txt", "Connect:" & sqlcon.ConnectionString.Replace("Pwd=" & TheConnection.password.ToString & ";", "Pwd=*****;") & vbCrLf, True)
+        My.Computer.FileSystem.WriteAllText("w_Connectionstring.txt", "Connect:" & ConnString.Replace("Pwd=" & TheConnection.password.ToString & ";", "Pwd=*****;") & vbCrLf, True)
         mySqlCommand.CommandText = sqlc
         mySqlCommand.Parameters.AddWithValue("@LastCollectedValue", TheConnection.LastCollectedValue.ToString)
         Dim NewSqlTimeOut As Integer = 15

@@ -54,10 +54,7 @@ Partial Public Class frmMain
                     sql = sql & ")"
                 End If
             Else
-                ' Without UseAllFields.txt the filter is >=, so the row at LastCollectedValue is
-                ' fetched again on every poll and only the duplicate list keeps it from being
-                ' written twice.
-                sql = sql & "Where ID >= @lastid "
+                sql = sql & "Where ID > @lastid "
                 cmd.Parameters.AddWithValue("@lastid", TheConnection.LastCollectedValue.ToString)
             End If
 

@@ -11,11 +11,9 @@ Partial Public Class frmMain
 
     Private Function GoAndCheckForData_Routine8() As Integer
 
-        ' Pulls up to 1000 rows with ID at or above LastCollectedValue, appends each unseen row as
+        ' Pulls up to 1000 rows with ID above LastCollectedValue, appends each unseen row as
         ' one comma-separated line to w_db_DatabaseCDR.tmp and moves LastCollectedValue to the
-        ' last ID read. Because the filter is >=, the last row of the previous batch is fetched
-        ' again. It is only kept out of the file if its ID and DatetimeOfCall both match an entry
-        ' still held in Checklist_Working.
+        ' last ID read.
         Dim iCnt As Integer = 0
         Dim tmpstr As String = ""
         Dim tmpSQL As String = ""
@@ -42,7 +40,7 @@ Partial Public Class frmMain
         ' Backticks in the database and table names are doubled, so a name cannot end the quoted
         ' identifier early. These names cannot be passed as parameters.
         tmpSQL = tmpSQL & "FROM `" & TheConnection.dbName.ToString.Replace("`", "``") & "`.`" & TheConnection.tablename.ToString.Replace("`", "``") & "` "
-        tmpSQL = tmpSQL & "Where ID >= @LastID "
+        tmpSQL = tmpSQL & "Where ID > @LastID "
         ' Ordering by id together with the limit means each run continues where the last one
         ' stopped. A result of 1000 rows means more may still be waiting.
         tmpSQL = tmpSQL & "order by id limit 1000 "
@@ -359,8 +357,7 @@ Partial Public Class frmMain
     'THIS IS THE MYSQL COMMAND
     Private Function GoAndCheckForData_Routine9() As Integer
 
-        ' Same flow as Routine 8, for a table keyed by unique_id. The filter is > instead of >=,
-        ' so the last collected row is not fetched again. DatetimeOfCall comes from starttime.
+        ' Same flow as Routine 8, for a table keyed by unique_id. DatetimeOfCall comes from starttime.
         Dim iCnt As Integer = 0
         Dim tmpstr As String = ""
         Dim tmpSQL As String = ""

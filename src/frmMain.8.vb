@@ -312,7 +312,7 @@ Partial Public Class frmMain
             ' duplicate list filters them out. For example, 111111110005000 has a tail of 5000,
             ' which drops to 2000, giving 111111110002000. A tail of 3000 or less becomes 0. If
             ' parsing fails, ActualFrom stays empty.
-            tmpFixContact = CInt(Mid(TheConnection.LastCollectedValue, TheConnection.LastCollectedValue.Length - 6))
+            tmpFixContact = CInt(Mid(TheConnection.LastCollectedValue, TheConnection.LastCollectedValue.Length - 5))
             If tmpFixContact > 3000 Then
                 tmpFixContact = tmpFixContact - 3000
             Else

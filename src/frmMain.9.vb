@@ -340,7 +340,7 @@ DisplayandEnd:
             UpdateScreenText("Problem getting data from MyPBX - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message, True)
             Thread.Sleep(1000)
             WriteToDebug("Problem getting data from Yaestar - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message)
-            Return 0
+            Return ""
         End Try
 
         Try

@@ -38,9 +38,7 @@ Partial Public Class frmMain
         templine = "SELECT id,h323_conf_id, CLI, CLD, DATE_FORMAT(connect_time,'%Y-%m-%d %H:%i:%S') connect_time, disconnect_cause,account_id,charged_amount,"
         templine &= "i_customer,call_id,i_account,charged_quantity,h323_incoming_conf_id "
         templine &= "FROM `" & TheConnection.dbName.ToString & "`.`" & TheConnection.tablename.ToString & "` "
-        ' The >= comparison fetches the last collected row again on every poll. Checklist_Working
-        ' is what keeps that row from being written twice.
-        templine &= "Where ID >= @LastCollectedValue "
+        templine &= "Where ID > @LastCollectedValue "
         ' At most 1000 rows are read per poll, so a larger backlog is taken over several polls.
         templine &= " order by connect_time limit 1000 "
 

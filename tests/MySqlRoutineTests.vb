@@ -63,6 +63,7 @@ Public Class MySqlRoutineTests
         Try
             Assert.Equal({t & ",Ann,301,0400,ctx,SIP/301,SIP/trunk,Dial,x,45,30,15,ANSWERED,3,acc,u1.1,uf,l1,"}, Poll(f))
             Assert.Single(Poll(f))
+            Assert.DoesNotContain("secret", File.ReadAllText("w_Connectionstring.txt"))
         Finally
             StopMain(f)
         End Try
@@ -71,7 +72,7 @@ Public Class MySqlRoutineTests
     <Fact>
     Public Sub Routine3CollectsNewRowsOnce()
         CleanFolder()
-        Dim t = Ago(10)
+        Dim t = Ago(12 * 60)
         NewMariaDb("r3", "CREATE TABLE cdr (id INT, h323_conf_id VARCHAR(40), CLI VARCHAR(20), CLD VARCHAR(20), connect_time DATETIME, disconnect_cause INT, account_id VARCHAR(20), charged_amount DECIMAL(8,2), i_customer INT, call_id VARCHAR(40), i_account INT, charged_quantity INT, h323_incoming_conf_id VARCHAR(40));" &
                    "INSERT INTO cdr VALUES (1, 'c1', '0211', '0311', '" & t & "', 16, 'a#1', 1.50, 7, 'k1', 8, 60, 'in1');")
         File.WriteAllText("SQLConnection.txt", "not a number")
@@ -79,6 +80,8 @@ Public Class MySqlRoutineTests
         Try
             Assert.Equal({t & ",c1,0211,0311,16,a_1,1.50,7,k1,8,60,in1,1,"}, Poll(f))
             Assert.Equal("1", File.ReadAllText("w_db_Lastid.tis"))
+            ' A call over 10 hours old is keyed on the current time: the next poll comes a second later.
+            Threading.Thread.Sleep(1100)
             Assert.Single(Poll(f))
         Finally
             StopMain(f)
@@ -132,6 +135,10 @@ Public Class MySqlRoutineTests
         NewMariaDb("r12", R12Table & R12Row(1, "Dial") & R12Row(2, "Dial"))
         Dim f = Start(12, "r12", "cdr")
         Try
+            f.TheConnection.password = "wrong"
+            Assert.Empty(Poll(f))
+            Assert.NotEqual("0", File.ReadAllText("w_db_Lastid.tis"))
+            f.TheConnection.password = "secret"
             Assert.Equal({"2," & T12 & ",201,Ann,0400,ctx,t1,t2,Dial,60,5,55,ANSWERED,3,out,acc,u2,"}, Poll(f))
             MariaDb(R12Row(3, "Playback") & R12Row(4, "Dial"))
             Dim lines = Poll(f)
@@ -167,14 +174,15 @@ Public Class MySqlRoutineTests
     <Fact>
     Public Sub TenantListsKeepOnlyTheirCalls()
         CleanFolder()
-        NewMariaDb("r2", R2Table & "INSERT INTO cdr VALUES ('" & Ago(20) & "', '', '301', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u1', 'uf', 3, 1.20, '')," &
+        Dim t = Ago(20)
+        NewMariaDb("r2", R2Table & "INSERT INTO cdr VALUES ('" & t & "', '', '301', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u1', 'uf', 3, 1.20, '')," &
                    "('" & Ago(19) & "', '', '302', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u2', 'uf', 5, 2.00, '');")
         File.WriteAllText("w_db_Lastid.tis", Ago(60))
         File.WriteAllText("UseAllFields.txt", "3")
         File.WriteAllText("Vital.txt", "")
         Dim f = Start(2, "r2", "cdr")
         Try
-            Assert.Equal({Ago(20) & ",,301,0400,,,,Dial,,45,30,15,,3,,u1,3,1.20,"}, Poll(f))
+            Assert.Equal({t & ",,301,0400,,,,Dial,,45,30,15,,3,,u1,3,1.20,"}, Poll(f))
         Finally
             StopMain(f)
         End Try

@@ -2,15 +2,10 @@
 Public Class SqlServerRoutineTests
     ''' <summary>Writes the SQLite file, starts the stand-in on it for user sa (password secret) and waits for port 1433.</summary>
     Private Shared Function StartStandIn(tables As String) As Process
-        Dim db = Path.Combine(Path.GetTempPath(), "standin.sqlite")
-        File.Delete(db)
-        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & db), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = tables
-            cmd.ExecuteNonQuery()
-        End Using
+        File.Delete(Db)
+        Sqlite(tables)
         Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe")
-        Dim p = Process.Start(New ProcessStartInfo("mono", """" & exe & """ """ & db & """ sa secret") With {.UseShellExecute = False})
+        Dim p = Process.Start(New ProcessStartInfo("mono", """" & exe & """ """ & Db & """ sa secret") With {.UseShellExecute = False})
         For tries = 1 To 100
             Try
                 Using c As New Net.Sockets.TcpClient("127.0.0.1", 1433)
@@ -22,6 +17,17 @@ Public Class SqlServerRoutineTests
         Next
         Return p
     End Function
+
+    Private Shared ReadOnly Db As String = Path.Combine(Path.GetTempPath(), "standin.sqlite")
+
+    ''' <summary>Runs SQL on the stand-in's SQLite file.</summary>
+    Private Shared Sub Sqlite(sql As String)
+        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Db), cmd = cn.CreateCommand()
+            cn.Open()
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
 
     ''' <summary>Stops the stand-in and forgets the program's pooled connections to it.</summary>
     Private Shared Sub StopStandIn(server As Process)
@@ -40,14 +46,17 @@ Public Class SqlServerRoutineTests
     <Fact>
     Public Sub Routine11CollectsNewCallsOnce()
         CleanFolder()
-        Dim id = Now.ToString("yyyyMM") & "000000101"
+        ' The seventh digit from the end is not 0, as in a month past a million calls.
+        Dim id = Now.ToString("yyyyMM") & "001000101"
         Dim server = StartStandIn(CallEx & "INSERT INTO CallEx VALUES (" & id & ", '+61299998888', '0299998888', 'u7', '201', '60', '2026-03-01 10:00:00', 'L1'), (" & id & " - 1, '201', '0400', 'u7', '201', '5', '2026-03-01 09:00:00', 'L1');")
         Dim f = Start(11, "secret")
         Try
             Dim lines = Poll(f)
             Assert.Equal({CStr(CLng(id) - 1) & ",201,0400,u7,201,5,L1,2026-03-01 09:00:00,", id & ",8888,0299998888,u7,201,60,L1,2026-03-01 10:00:00,"}, lines)
             Assert.Equal(id, File.ReadAllText("w_db_Lastid.tis"))
-            Assert.Equal(2, Poll(f).Count)
+            Sqlite("INSERT INTO CallEx VALUES (" & id & " + 1, '201', '0500', 'u7', '201', '7', '2026-03-01 11:00:00', 'L1');")
+            Assert.Equal(CStr(CLng(id) + 1) & ",201,0500,u7,201,7,L1,2026-03-01 11:00:00,", Poll(f).Last())
+            Assert.Equal(3, Poll(f).Count)
         Finally
             StopMain(f)
             StopStandIn(server)
