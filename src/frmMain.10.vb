@@ -426,7 +426,14 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub frmMain_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-
+        ' A close asked for while a tick runs is handled inside that tick's DoEvents, and under
+        ' Mono the DoEvents takes the quit message it posts: the program would go on with no
+        ' window. The window is hidden now and closed by the next data tick.
+        If e.CloseReason = CloseReason.UserClosing And (Not tmrdatacheck.Enabled Or Not tmrHB.Enabled) Then
+            e.Cancel = True
+            Hide()
+            gbl_CloseAtNextTick = True
+        End If
     End Sub
 
     Private Sub DebugToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DebugToolStripMenuItem.Click

@@ -14,6 +14,11 @@ Partial Public Class frmMain
     ''' nextquerydatetime.
     ''' </summary>
     Private Sub tmrdatacheck_Tick(sender As Object, e As EventArgs) Handles tmrdatacheck.Tick
+        ' Closed only outside a heartbeat tick, so no DoEvents is left to take the quit message.
+        If gbl_CloseAtNextTick And tmrHB.Enabled Then
+            Close()
+            Exit Sub
+        End If
         tmrdatacheck.Enabled = False
         UpdateScreenText("Checking for Data", True)
         'check next query time

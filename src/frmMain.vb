@@ -37,6 +37,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private TheFirstSemaphore As System.Threading.Semaphore = Nothing
     Private gblAlreadyRunning As Boolean = False
+    Private gbl_CloseAtNextTick As Boolean = False
 
     Public TheConnection As A_DB_Connection
 
@@ -133,8 +134,8 @@ Partial Public Class frmMain
         End If
         ' Lets the label repaint while a long step is still running on the UI thread.
         Application.DoEvents()
-        If mnuslowstatus.Checked Then
-            ' Slow status mode blocks the UI thread for 2.5 seconds after every message.
+        If mnuslowstatus.Checked And Visible Then
+            ' Slow status mode blocks the UI thread for 2.5 seconds after every message shown.
             Threading.Thread.Sleep(2500)
         End If
     End Sub

@@ -162,4 +162,30 @@ Public Class DialogTests
             StopMain(f)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ExitDuringASlowStatusTickEndsTheProgram()
+        CleanFolder()
+        WriteSettings(3, "3306", "pbx", "cdr", "u", "p")
+        File.WriteAllText("man_dbtofile.tis", "DRANOLIA,HB," & (CInt(Now.DayOfWeek) + 89) & "," & Dir & "\")
+        Dim program As New Threading.Thread(
+            Sub()
+                Dim f = CType(DefaultForm("frmMain"), CalteRen.frmMain)
+                Dim status = Control(Of Label)(f, "lblStatus"), chosen = False
+                Control(Of ToolStripMenuItem)(f, "mnuslowstatus").Checked = True
+                ' Exit is chosen from inside the first tick, where UpdateScreenText's DoEvents handles it.
+                AddHandler status.TextChanged, Sub()
+                                                   If chosen OrElse Not status.Text.EndsWith("Checking for Data") Then Return
+                                                   chosen = True
+                                                   f.BeginInvoke(New MethodInvoker(Sub() Control(Of ToolStripMenuItem)(f, "ExitToolStripMenuItem").PerformClick()))
+                                               End Sub
+                ' The start: My.Application.Run makes frmMain the main form and runs the message loop.
+                Dim app = GetType(CalteRen.frmMain).Assembly.GetType("CalteRen.My.MyProject").GetProperty("Application", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+                app.Run(New String() {})
+                StopMain(f)
+            End Sub) With {.IsBackground = True}
+        program.SetApartmentState(Threading.ApartmentState.STA)
+        program.Start()
+        Assert.True(program.Join(30000))
+    End Sub
 End Class
