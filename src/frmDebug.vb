@@ -72,6 +72,7 @@ Public Class frmDebug
                 dataadapter.Fill(ds, "GetDataFromPBX")
                 Conn.Close()
             Catch ex As Exception
+                Conn.Close()
                 Exit Sub
             End Try
             Try
@@ -125,6 +126,7 @@ Public Class frmDebug
                 dataadapter.Fill(ds, "GetDataFromPBX")
                 Conn.Close()
             Catch ex As Exception
+                Conn.Close()
                 Exit Sub
             End Try
             Try
@@ -132,7 +134,7 @@ Public Class frmDebug
                     RecordCount = ds.Tables("GetDataFromPBX").Rows.Count
                     For i = 0 To ds.Tables(0).Rows.Count - 1
                         Dim total As Integer = CInt(ds.Tables(0).Rows(i).Item("duration").ToString) - CInt(ds.Tables(0).Rows(i).Item("billsec").ToString)
-                        dgvDatabase.Rows.Add({ds.Tables(0).Rows(i).Item("calldate").ToString, ds.Tables(0).Rows(i).Item("clid").ToString, ds.Tables(0).Rows(i).Item("dst").ToString.ToString, ds.Tables(0).Rows(i).Item("dcontext").ToString, ds.Tables(0).Rows(i).Item("channel").ToString, ds.Tables(0).Rows(i).Item("dstchannel").ToString, ds.Tables(0).Rows(i).Item("lastapp").ToString, ds.Tables(0).Rows(i).Item("lastdata").ToString, ds.Tables(0).Rows(i).Item("duration").ToString, ds.Tables(0).Rows(i).Item("billsec").ToString, ds.Tables(0).Rows(i).Item("disposition").ToString, ds.Tables(0).Rows(i).Item("amaflags").ToString, ds.Tables(0).Rows(i).Item("accountcode").ToString, ds.Tables(0).Rows(i).Item("uniqueid").ToString, ds.Tables(0).Rows(i).Item("userfield").ToString, "Not Used"})
+                        dgvDatabase.Rows.Add({ds.Tables(0).Rows(i).Item("calldate").ToString, ds.Tables(0).Rows(i).Item("clid").ToString, ds.Tables(0).Rows(i).Item("src").ToString, ds.Tables(0).Rows(i).Item("dst").ToString.ToString, ds.Tables(0).Rows(i).Item("dcontext").ToString, ds.Tables(0).Rows(i).Item("channel").ToString, ds.Tables(0).Rows(i).Item("dstchannel").ToString, ds.Tables(0).Rows(i).Item("lastapp").ToString, ds.Tables(0).Rows(i).Item("lastdata").ToString, ds.Tables(0).Rows(i).Item("duration").ToString, ds.Tables(0).Rows(i).Item("billsec").ToString, ds.Tables(0).Rows(i).Item("disposition").ToString, ds.Tables(0).Rows(i).Item("amaflags").ToString, ds.Tables(0).Rows(i).Item("accountcode").ToString, ds.Tables(0).Rows(i).Item("uniqueid").ToString, ds.Tables(0).Rows(i).Item("userfield").ToString, "Not Used"})
                     Next
                 End If
             Catch ex As Exception

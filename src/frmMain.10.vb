@@ -87,9 +87,11 @@ Partial Public Class frmMain
             dbConn.Open()
             DbAdapter.Fill(DStemp, "GetDataFromPBX")
             dbConn.Close()
+            ReplaceHashInValues(DStemp.Tables("GetDataFromPBX"))
 
             UpdateScreenText("Connected!!!", True)
         Catch ex As Exception
+            dbConn.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Threading.Thread.Sleep(1000)
             WriteToDebug("Problem getting data from Yaestar - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message)
@@ -188,20 +190,6 @@ Partial Public Class frmMain
                             tmp_dc.DatetimeOfCall = TheDateTime
                             tmp_dc.CompleteRec = WorkingStr
 
-                            Try
-                                If Not IsDBNull(DStemp.Tables(0).Rows(i)("id")) Then
-                                    ' LastCollectedValue advances before the duplicate check, so
-                                    ' it moves even for rows that are skipped as duplicates. A
-                                    ' null id leaves the previous value in place.
-                                    TheConnection.LastCollectedValue = DStemp.Tables(0).Rows(i)("id").ToString
-                                Else
-                                    'Keep the old value...
-                                End If
-                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                            Catch ex As Exception
-
-                            End Try
-
                             'check for duplicates
                             Dim dup As Boolean = False
                             ' The whole buffer is scanned with no early exit. A record counts as a
@@ -234,19 +222,36 @@ Partial Public Class frmMain
                             If dup = False Then
                                 'We have looked up a list and the value is not a duplicate
                                 WriteToDebug("Sending new record>")
-                                tmp_dc.DateAdded = Now
-                                Checklist_Working.Add(tmp_dc)
                                 UpdateScreenText("Sending to Dranolia", True)
                                 ' Progress is shown every 25 rows, counting from row 0.
                                 If i Mod 25 = 0 Then UpdateScreenText("Sending to Dranolia (" & i.ToString & " of " & LoopCount.ToString & ")", True)
                                 ' Each new record is appended to the .tmp file right away. It only
                                 ' reaches the .tis file through CheckForFileMoving.
                                 My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", WorkingStr & vbCrLf, True, System.Text.Encoding.ASCII)
+                                tmp_dc.DateAdded = Now
+                                Checklist_Working.Add(tmp_dc)
                                 With TheConnection
                                     .CallCount += 1
                                     .lastCollected = Now
                                 End With
                             End If
+                            Try
+                                If Not IsDBNull(DStemp.Tables(0).Rows(i)("id")) Then
+                                    ' LastCollectedValue advances once the row is written, and
+                                    ' also for rows that are skipped as duplicates. A null id
+                                    ' leaves the previous value in place.
+                                    TheConnection.LastCollectedValue = DStemp.Tables(0).Rows(i)("id").ToString
+                                Else
+                                    'Keep the old value...
+                                End If
+                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+                            Catch ex As Exception
+
+                            End Try
+                        Catch ex As IO.IOException
+                            ' A line that cannot be written ends the batch here, so the next poll
+                            ' reads this row and the ones after it again.
+                            Exit For
                         Catch ex As Exception
                             WriteToDebug("Problem in Catch R13.Ex=" & ex.Message)
                         End Try
@@ -265,7 +270,8 @@ Partial Public Class frmMain
             CheckForFileMoving()
 
         Catch ex As Exception
-
+            UpdateScreenText("Problem sending data - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message, True)
+            LoopCount = 0
         End Try
         Return LoopCount
     End Function
@@ -322,6 +328,7 @@ Partial Public Class frmMain
 
             UpdateScreenText("Connected!!!", True)
         Catch ex As Exception
+            dbConn.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Threading.Thread.Sleep(1000)
             WriteToDebug("Problem getting data from Yaestar - Routine 13" & vbCrLf & "Full Exception -> " & ex.Message)
@@ -397,6 +404,18 @@ Partial Public Class frmMain
             My.Computer.FileSystem.RenameFile(Application.StartupPath & "\" & "w_db_DatabaseCDR.tmp", "w_db_DatabaseCDR.tis")
             UpdateScreenText("Moving tmp File", False)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A # inside a text value would become one more separator when a line's # placeholders turn
+    ''' into commas, so the routines have it written as _ instead, as routine 3 does for account_id.
+    ''' </summary>
+    Private Sub ReplaceHashInValues(ByVal table As DataTable)
+        For Each row As DataRow In table.Rows
+            For Each column As DataColumn In table.Columns
+                If column.DataType Is GetType(String) AndAlso Not IsDBNull(row(column)) Then row(column) = row(column).ToString.Replace("#", "_")
+            Next
+        Next
     End Sub
 
     Private Sub PasswordToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PasswordToolStripMenuItem.Click
@@ -484,6 +503,7 @@ Partial Public Class frmMain
 
             UpdateScreenText("Checking Tbls!!!", False)
         Catch ex As Exception
+            dbConn.Close()
             UpdateScreenText("Problem getting data from MyPBX - Table Check" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Exit Sub
         End Try

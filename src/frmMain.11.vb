@@ -156,6 +156,8 @@ Partial Public Class frmMain
                 tsDranoliaHB.Text = "Temp HB :" & Now.ToString("HH:mm:ss")
                 TheConnection.CanProcess = "YES"
                 TheConnection.Last_GoodHB = Now
+                tmrHB.Interval = 5000
+                tmrHB.Enabled = True
                 Exit Sub
             Else
                 ' The border change and DoEvents make the label flash during the check. The 500 ms

@@ -28,11 +28,13 @@ Partial Public Class frmMain
         Dim AreDNDEventsFound As Boolean = False
 
         ' DND tracking runs only when both code files exist. Because existence is already checked,
-        ' the literal codes below are used only when reading a file throws.
+        ' the literal codes below are used only when reading a file throws or it holds no code. The
+        ' codes are trimmed, so a trailing line break in a file still matches.
         If My.Computer.FileSystem.FileExists("w_DND_On.tis") And My.Computer.FileSystem.FileExists("w_DND_OFF.tis") Then
             Try
                 If My.Computer.FileSystem.FileExists("w_DND_On.tis") Then
-                    DND_ON = My.Computer.FileSystem.ReadAllText("w_DND_On.tis")
+                    DND_ON = My.Computer.FileSystem.ReadAllText("w_DND_On.tis").Trim
+                    If DND_ON = "" Then DND_ON = "*74"
                 Else
                     DND_ON = "*74"
                 End If
@@ -42,7 +44,8 @@ Partial Public Class frmMain
 
             Try
                 If My.Computer.FileSystem.FileExists("w_DND_OFF.tis") Then
-                    DND_OFF = My.Computer.FileSystem.ReadAllText("w_DND_OFF.tis")
+                    DND_OFF = My.Computer.FileSystem.ReadAllText("w_DND_OFF.tis").Trim
+                    If DND_OFF = "" Then DND_OFF = "*074"
                 Else
                     DND_OFF = "*074"
                 End If
@@ -137,8 +140,10 @@ Partial Public Class frmMain
             conn.Open()
             da_MY.Fill(ds_MY, "GetDataFromPBX")
             conn.Close()
+            ReplaceHashInValues(ds_MY.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", True)
         Catch ex As Exception
+            conn.Close()
             WriteToDebug("Got Exception=" & ex.Message)
             UpdateScreenText("Problem getting data from MyPBX - Routine 1" & vbNewLine & "Full Exception -> " & ex.Message, True)
             System.Threading.Thread.Sleep(1000)
@@ -364,9 +369,6 @@ Partial Public Class frmMain
 
 
                                 If iscalldup = False Then
-                                    tmpdc.DateAdded = Now
-                                    Checklist_Working.Add(tmpdc)
-
                                     UpdateScreenText("Sending to Dranolia", True)
                                     ' The progress count is shown on every 25th row index,
                                     ' starting with row 0.
@@ -376,7 +378,10 @@ Partial Public Class frmMain
                                     ' Lines are appended in ASCII, so any non-ASCII character is
                                     ' written as '?'.
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", tmpDataSend & vbCrLf, True, System.Text.Encoding.ASCII)
-
+                                    ' Listed only once written: a line that could not be written
+                                    ' is written when the next poll reads the last 8 hours again.
+                                    tmpdc.DateAdded = Now
+                                    Checklist_Working.Add(tmpdc)
 
                                     TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now

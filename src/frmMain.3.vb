@@ -23,12 +23,13 @@ Partial Public Class frmMain
         Dim DNDOn As String = ""
         Dim DNDOff As String = ""
 
-        ' DND tracking runs only when both marker files exist. Their contents are matched as
-        ' substrings of dst.
+        ' DND tracking runs only when both marker files exist. Their trimmed contents are matched
+        ' as substrings of dst; a file that holds no code uses the default code.
         If My.Computer.FileSystem.FileExists("w_DND_On.tis") And My.Computer.FileSystem.FileExists("w_DND_OFF.tis") Then
             Try
                 If My.Computer.FileSystem.FileExists("w_DND_On.tis") Then
-                    DNDOn = My.Computer.FileSystem.ReadAllText("w_DND_On.tis")
+                    DNDOn = My.Computer.FileSystem.ReadAllText("w_DND_On.tis").Trim
+                    If DNDOn = "" Then DNDOn = "*74"
                 Else
                     DNDOn = "*74"
                 End If
@@ -38,7 +39,8 @@ Partial Public Class frmMain
             End Try
             Try
                 If My.Computer.FileSystem.FileExists("w_DND_OFF.tis") Then
-                    DNDOff = My.Computer.FileSystem.ReadAllText("w_DND_OFF.tis")
+                    DNDOff = My.Computer.FileSystem.ReadAllText("w_DND_OFF.tis").Trim
+                    If DNDOff = "" Then DNDOff = "*074"
                 Else
                     DNDOff = "*074"
 
@@ -143,8 +145,10 @@ Partial Public Class frmMain
             conn.Open()
             da.Fill(ds, "GetDataFromPBX")
             conn.Close()
+            ReplaceHashInValues(ds.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", False)
         Catch ex As Exception
+            conn.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 2" & vbCrLf & "Full Exception -> " & ex.Message, True)
             ' Any connect or query failure returns 0 and writes nothing.
             Return 0
@@ -195,12 +199,13 @@ Partial Public Class frmMain
                     Dim AllowedToprocess As Boolean = True
                     Dim CanProcessRecord As Boolean = True
                     brkLine = ""
-                    ' A row whose tenant is not listed is skipped before any output is built.
+                    ' A row whose tenant is not listed, or is null, is skipped before any output is
+                    ' built.
                     If My.Computer.FileSystem.FileExists("UseAllFields.txt") Then
 
                         WriteToDebug("01UAF - Allowed Tenent Started")
                         Dim TenentInCDR As Integer = -1
-                        TenentInCDR = CInt(ds.Tables(0).Rows(PosCounter).Item("tenant"))
+                        If Not IsDBNull(ds.Tables(0).Rows(PosCounter).Item("tenant")) Then TenentInCDR = CInt(ds.Tables(0).Rows(PosCounter).Item("tenant"))
                         WriteToDebug("02UAF - Checking Tenent:" & TenentInCDR.ToString)
                         If AllowedTenents.IndexOf(TenentInCDR) >= 0 Then
                             WriteToDebug("03UAF - Found Tenent")
@@ -475,13 +480,15 @@ Partial Public Class frmMain
                                 End If
                                 If AlreadySentRec = False Then
 
-                                    ' DateAdded is set only here, and it alone decides eviction
-                                    ' order.
-                                    TempDuplicateCheck.DateAdded = Now
-                                    Checklist_Working.Add(TempDuplicateCheck)
                                     ' The file is appended as ASCII, one record per line, so
                                     ' characters outside ASCII are written as '?'.
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", brkLine & vbCrLf, True, System.Text.Encoding.ASCII)
+                                    ' DateAdded is set only here, and it alone decides eviction
+                                    ' order. A record is listed only once written, so one that
+                                    ' could not be written is written when the 8 hours are read
+                                    ' again.
+                                    TempDuplicateCheck.DateAdded = Now
+                                    Checklist_Working.Add(TempDuplicateCheck)
                                     UpdateScreenText("Sending To Dranolia", True)
                                     WriteToDebug("Sent data:" & brkLine)
                                     TheConnection.CallCount += 1
@@ -514,6 +521,8 @@ Partial Public Class frmMain
             End If
             CheckForFileMoving()
         Catch ex As Exception
+            UpdateScreenText("Problem sending data - Routine 2" & vbCrLf & "Full Exception -> " & ex.Message, True)
+            counter = 0
         End Try
 
 

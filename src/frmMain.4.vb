@@ -90,8 +90,10 @@ Partial Public Class frmMain
             mySqlAdapter.Fill(ds, "GetDataFromPBX")
 
             sqlcon.Close()
+            ReplaceHashInValues(ds.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", False)
         Catch ex As Exception
+            sqlcon.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 2" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Return 0
         End Try
@@ -186,15 +188,19 @@ Partial Public Class frmMain
                         tmpStr = tmpStr.Replace(vbCr, "")
                         tmpStr = tmpStr.Replace(vbLf, "")
                         tmpStr = tmpStr.Replace("#", ",")
-                        ' Rows arrive ordered by AcctId, so the stored value is always the id of
-                        ' the latest row reached, and the next run asks only for ids above it.
-                        TheConnection.LastCollectedValue = ds.Tables(0).Rows(msc)("AcctID").ToString
                         ' With ASCII encoding, any character outside ASCII is written as "?".
                         My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", tmpStr & vbCrLf, True, System.Text.Encoding.ASCII)
+                        ' Rows arrive ordered by AcctId, so the stored value is always the id of
+                        ' the latest row written, and the next run asks only for ids above it.
+                        TheConnection.LastCollectedValue = ds.Tables(0).Rows(msc)("AcctID").ToString
                         UpdateScreenText("Sending To Dranolia: " & msc.ToString, True)
                         WriteToDebug("Data Sent")
                         TheConnection.CallCount += 1
                         TheConnection.lastCollected = Now
+                    Catch ex As IO.IOException
+                        ' A line that cannot be written ends the batch here, so the next poll
+                        ' reads this row and the ones after it again.
+                        Exit For
                     Catch ex As Exception
 
                     End Try
@@ -214,11 +220,12 @@ Partial Public Class frmMain
             End If
             CheckForFileMoving()
         Catch ex As Exception
-
+            UpdateScreenText("Problem sending data - Routine 5" & vbCrLf & "Full Exception -> " & ex.Message, True)
+            FolderCount = 0
         End Try
 
         ' This is the number of rows found, including rows that failed to write. It is 0 when
-        ' nothing is found or the connection fails.
+        ' nothing is found or the connection or processing fails.
         Return FolderCount
 
     End Function

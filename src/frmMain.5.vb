@@ -53,10 +53,10 @@ Partial Public Class frmMain
         cmd.CommandText = tmpstring
         If TheConnection.UseWinAuth = True Then
             WriteToDebug("Using Win Auth")
-            cn.ConnectionString = "Data Source=" & TheConnection.IPAddress.ToString & ";Initial Catalog=" & TheConnection.dbName.ToString & ";Persist Security Info=True;Integrated Security=SSPI"
+            cn.ConnectionString = "Data Source=" & TheConnection.IPAddress.ToString & ";Port=" & TheConnection.Port.ToString & ";Initial Catalog=" & TheConnection.dbName.ToString & ";Persist Security Info=True;Integrated Security=SSPI"
         Else
             WriteToDebug("No Win Auth")
-            cn.ConnectionString = "Data Source=" & TheConnection.IPAddress.ToString & ";Initial Catalog=" & TheConnection.dbName.ToString & ";Persist Security Info=True;User ID=" & TheConnection.UserName & ";Password=" & TheConnection.password
+            cn.ConnectionString = "Data Source=" & TheConnection.IPAddress.ToString & ";Port=" & TheConnection.Port.ToString & ";Initial Catalog=" & TheConnection.dbName.ToString & ";Persist Security Info=True;User ID=" & TheConnection.UserName & ";Password=" & TheConnection.password
         End If
         Dim logConnectionString As String = cn.ConnectionString
         Dim logPassword As String = TheConnection.password.ToString
@@ -77,8 +77,10 @@ Partial Public Class frmMain
             ' the same table, because only one fill happens.
             da.Fill(d, "Goldtel")
             cn.Close()
+            ReplaceHashInValues(d.Tables("Goldtel"))
             WriteToDebug("Connection Closed")
         Catch ex As Exception
+            cn.Close()
             WriteToDebug("Got Error:" & ex.Message)
             Return -10
         End Try
@@ -123,7 +125,8 @@ Partial Public Class frmMain
                     If Not d.Tables.Item("Goldtel").Columns.Count < 5 Then
                         Dim tenent As String = ""
 
-                        tenent = d.Tables(0).Rows(loopcounter)("c_tenant_id")
+                        ' A null tenant id gives "", which matches no listed tenant.
+                        tenent = d.Tables(0).Rows(loopcounter)("c_tenant_id").ToString
 
                         Dim tenentok As Boolean = True
                         ' The tenant filter applies whenever the file exists, even when it is
@@ -328,18 +331,6 @@ Partial Public Class frmMain
                                 ' value when c_end is null or cannot be parsed.
                                 nDuplicateRecord.DatetimeOfCall = finalCalledDateTime
                                 nDuplicateRecord.CompleteRec = completestring
-                                Try
-                                    ' The resume point is moved five sequences behind the latest
-                                    ' Man_seq, so the next run reads those rows again and the
-                                    ' duplicate check drops them. For example, a last Man_seq of
-                                    ' 1200 gives a next query of Man_seq >= 1195. This relies on
-                                    ' Man_seq being an integer; any other value is ignored by the
-                                    ' empty catch.
-                                    TheConnection.LastCollectedValue = CInt(nDuplicateRecord.uniqueid) - 5
-                                    WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                                    TheConnection.lastCollected = Now
-                                Catch ex As Exception
-                                End Try
                                 Dim FoundDuplicate As Boolean = False
                                 ' A record counts as a duplicate only when both Man_seq and the
                                 ' whole output line match. A row whose contents changed under the
@@ -372,8 +363,6 @@ Partial Public Class frmMain
                                 If FoundDuplicate = True Then
                                 Else
                                     WriteToDebug("Got a new record")
-                                    nDuplicateRecord.DateAdded = Now
-                                    Checklist_Working.Add(nDuplicateRecord)
 
                                     UpdateScreenText("Sending to Dranolia", True)
                                     ' loopcounter counts every fetched row, including skipped
@@ -386,14 +375,32 @@ Partial Public Class frmMain
                                     ' the startup folder. ASCII encoding turns any non-ASCII
                                     ' character into "?".
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\" & "w_db_DatabaseCDR.tmp", completestring & vbCrLf, True, System.Text.Encoding.ASCII)
+                                    nDuplicateRecord.DateAdded = Now
+                                    Checklist_Working.Add(nDuplicateRecord)
                                     ' A call is counted once, when its line is written.
                                     TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
 
                                 End If
+                                Try
+                                    ' The resume point is moved five sequences behind the latest
+                                    ' Man_seq written, so the next run reads those rows again and the
+                                    ' duplicate check drops them. For example, a last Man_seq of
+                                    ' 1200 gives a next query of Man_seq >= 1195. This relies on
+                                    ' Man_seq being an integer; any other value is ignored by the
+                                    ' empty catch.
+                                    TheConnection.LastCollectedValue = CInt(nDuplicateRecord.uniqueid) - 5
+                                    WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+                                    TheConnection.lastCollected = Now
+                                Catch ex As Exception
+                                End Try
+                            Catch ex As IO.IOException
+                                ' A line that cannot be written ends the batch here, so the next
+                                ' poll reads this row and the ones after it again.
+                                Exit For
                             Catch ex As Exception
-                                ' A failure while building or writing a single record is logged,
-                                ' and the loop moves on to the next row.
+                                ' Any other failure for a single record is logged, and the loop
+                                ' moves on to the next row.
                                 WriteToDebug("PROBLEM R6-1" & ex.Message)
                             End Try
                         End If
@@ -412,8 +419,7 @@ Partial Public Class frmMain
             CheckForFileMoving()
 
         Catch ex As Exception
-            ' A failure outside the per-row try, such as a null c_tenant_id assigned to the tenant
-            ' string, ends processing of the remaining rows.
+            ' A failure outside the per-row try ends processing of the remaining rows.
             WriteToDebug("PROBLEM R6-2" & ex.Message)
 
         End Try

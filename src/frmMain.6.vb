@@ -102,8 +102,10 @@ Partial Public Class frmMain
                 mycon.Open()
                 da.Fill(ds, "GetDataFromPBX")
                 mycon.Close()
+                ReplaceHashInValues(ds.Tables("GetDataFromPBX"))
                 UpdateScreenText("Connected!!!", False)
             Catch ex As Exception
+                mycon.Close()
                 UpdateScreenText("Problem getting data from MyPBX - Routine 7" & vbCrLf & "Full Exception -> " & ex.Message, True)
                 Return 0
             End Try
@@ -117,8 +119,8 @@ Partial Public Class frmMain
                         Dim statusOK As Boolean = True
                         Dim tempstr As String = ""
                         If (ds.Tables("GetDataFromPBX").Columns.Count >= 10) Then
-                            ' Any exception for a row skips that row silently, and nothing is
-                            ' written for it.
+                            ' Any other exception for a row than a failed write skips that row
+                            ' silently, and nothing is written for it.
                             Try
                                 Dim mytime As New Date
                                 mytime = Nothing
@@ -196,8 +198,9 @@ Partial Public Class frmMain
                                 tempstr = tempstr.Replace(Chr(13), "")
                                 tempstr = tempstr.Replace(Chr(10), "")
                                 tempstr = tempstr.Replace("#", ",")
-                                tempstr = tempstr.Replace("""", ",")
-                                tempstr = tempstr.Replace("'", ",")
+                                ' Quotes in the data are dropped, so they cannot split a field.
+                                tempstr = tempstr.Replace("""", "")
+                                tempstr = tempstr.Replace("'", "")
 
                                 WriteToDebug("TempStr:" & tempstr)
 
@@ -215,15 +218,6 @@ Partial Public Class frmMain
                                 End If
                                 tmpdupchk.DatetimeOfCall = mytime.ToString("yyyy-MM-dd HH:mm:ss")
                                 tmpdupchk.CompleteRec = tempstr
-                                Try
-                                    ' This advances for every row, including duplicates, before
-                                    ' the duplicate check. After the batch it holds the highest
-                                    ' id, because rows come back ordered by id.
-                                    Me.TheConnection.LastCollectedValue = ds.Tables(0).Rows(x).Item("ID").ToString
-                                    WriteToDebug("Updating Lastuniqueid:" & Me.TheConnection.LastCollectedValue.ToString)
-                                Catch ex As Exception
-
-                                End Try
 
 
                                 foundentry = False
@@ -256,11 +250,11 @@ Partial Public Class frmMain
                                 End If
 
                                 If foundentry = False Then
-                                    tmpdupchk.DateAdded = Now
-                                    Checklist_Working.Add(tmpdupchk)
                                     ' ASCII encoding writes any non-ASCII character, such as one
                                     ' in client_name, as "?".
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", tempstr & ControlChars.CrLf, True, System.Text.Encoding.ASCII)
+                                    tmpdupchk.DateAdded = Now
+                                    Checklist_Working.Add(tmpdupchk)
                                     UpdateScreenText("Sending To Dranolia", True)
                                     WriteToDebug("Sent data:" & tempstr)
 
@@ -269,6 +263,19 @@ Partial Public Class frmMain
                                 Else
                                     UpdateScreenText("Already Sent Record", False)
                                 End If
+                                Try
+                                    ' This advances for every row, including duplicates, once its
+                                    ' line is written. After the batch it holds the highest id,
+                                    ' because rows come back ordered by id.
+                                    Me.TheConnection.LastCollectedValue = ds.Tables(0).Rows(x).Item("ID").ToString
+                                    WriteToDebug("Updating Lastuniqueid:" & Me.TheConnection.LastCollectedValue.ToString)
+                                Catch ex As Exception
+
+                                End Try
+                            Catch ex As IO.IOException
+                                ' A line that cannot be written ends the batch here, so the next
+                                ' poll reads this row and the ones after it again.
+                                Exit For
                             Catch ex As Exception
                             End Try
                         End If
@@ -286,6 +293,8 @@ Partial Public Class frmMain
                 End If
                 CheckForFileMoving()
             Catch ex As Exception
+                UpdateScreenText("Problem sending data - Routine 7" & vbCrLf & "Full Exception -> " & ex.Message, True)
+                i = 0
             End Try
 
             ' The count includes duplicates and skipped rows, not just the lines that were

@@ -13,7 +13,7 @@ Partial Public Class frmMain
 
         ' Pulls up to 1000 rows with ID above LastCollectedValue, appends each unseen row as
         ' one comma-separated line to w_db_DatabaseCDR.tmp and moves LastCollectedValue to the
-        ' last ID read.
+        ' last ID written or found already sent.
         Dim iCnt As Integer = 0
         Dim tmpstr As String = ""
         Dim tmpSQL As String = ""
@@ -100,9 +100,11 @@ Partial Public Class frmMain
             oConn.Open()         'Open
             oDA.Fill(oDS, "GetDataFromPBX")      'Fetch the data
             oConn.Close()        'Close Connection
+            ReplaceHashInValues(oDS.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", False)
 
         Catch ex As Exception
+            oConn.Close()
             WriteToDebug("Prob=>" & ex.Message)
             UpdateScreenText("Problem getting data from MyPBX - Routine 8" & vbCrLf & "Full Exception -> " & ex.Message, True)
             ' Returning before any row is read leaves LastCollectedValue unchanged, so the next
@@ -240,9 +242,8 @@ Partial Public Class frmMain
                             ' commas left are the separators. Every field ends with "#", so the
                             ' line ends with a trailing comma: "a#b#" becomes "a,b,".
                             tmpstr = tmpstr.Replace("#", ",")
-                            ' An apostrophe in the data is also turned into a comma here, which
-                            ' splits that field in two.
-                            tmpstr = tmpstr.Replace("'", ",")
+                            ' An apostrophe in the data is dropped, like the quotes above.
+                            tmpstr = tmpstr.Replace("'", "")
                             WriteToDebug("TempStr:" & tmpstr)
 
                             'GET A UNIQUE RECORD INITIATED HERE AND SEE IF I CAN USE IT TO REDUCE DATA BEING PUT INTO THE FILE 
@@ -260,16 +261,6 @@ Partial Public Class frmMain
                             End If
                             TmpCheck.DatetimeOfCall = tmpdatex.ToString("yyyy-MM-dd HH:mm:ss")
                             TmpCheck.CompleteRec = tmpstr
-                            'Finally update the last_call variable here for the next search
-                            Try
-                                ' The position moves forward before the duplicate check and the
-                                ' file write. A row whose write throws further down is still
-                                ' treated as collected and is not fetched again.
-                                TheConnection.LastCollectedValue = oDS.Tables(0).Rows(i).Item("ID").ToString
-                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                            Catch ex As Exception
-
-                            End Try
 
 
                             'NOW FOR THE NEW CHECKING OF THE RECORD --------------------------------------------------------
@@ -309,11 +300,10 @@ Partial Public Class frmMain
 
                             If AlreadySent = False Then
                                 'This is the first record of it's type
-                                TmpCheck.DateAdded = Now
-                                Checklist_Working.Add(TmpCheck)
-
                                 'NOW FOR THE NOTIFICATION
                                 My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", tmpstr & vbCrLf, True, System.Text.Encoding.ASCII)
+                                TmpCheck.DateAdded = Now
+                                Checklist_Working.Add(TmpCheck)
                                 UpdateScreenText("Sending To Dranolia", True)
                                 WriteToDebug("Sent data:" & tmpstr)
 
@@ -324,7 +314,19 @@ Partial Public Class frmMain
                             Else
                                 UpdateScreenText("Already Sent Record", False)
                             End If
+                            'Finally update the last_call variable here for the next search
+                            Try
+                                ' The position moves forward once the row is written or found
+                                ' already sent, so a row whose write throws is fetched again.
+                                TheConnection.LastCollectedValue = oDS.Tables(0).Rows(i).Item("ID").ToString
+                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+                            Catch ex As Exception
 
+                            End Try
+                            Catch ex As IO.IOException
+                                ' A line that cannot be written ends the batch here, so the next
+                                ' poll reads this row and the ones after it again.
+                                Exit For
                         Catch ex2 As Exception
 
                         End Try
@@ -345,11 +347,12 @@ Partial Public Class frmMain
             ' Runs whether or not any rows were found, but not when the query failed.
             CheckForFileMoving()
         Catch oerr As Exception
-
+            UpdateScreenText("Problem sending data - Routine 8" & vbCrLf & "Full Exception -> " & oerr.Message, True)
+            iCnt = 0
         End Try
 
-        ' Counts rows fetched, including duplicates and rows that failed. It is 0 both when there
-        ' was no data and when the connection failed.
+        ' Counts rows fetched, including duplicates and rows that failed. It is 0 when there was
+        ' no data and when the connection or processing failed.
         Return iCnt
 
     End Function
@@ -427,9 +430,11 @@ Partial Public Class frmMain
             oConn.Open()         'Open
             oDA.Fill(oDS, "GetDataFromPBX")      'Fetch the data
             oConn.Close()        'Close Connection
+            ReplaceHashInValues(oDS.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", False)
 
         Catch ex As Exception
+            oConn.Close()
             WriteToDebug("Prob=>" & ex.Message)
             UpdateScreenText("Problem getting data from MyPBX - Routine 9" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Return 0
@@ -500,7 +505,7 @@ Partial Public Class frmMain
                             ' The replacement order matters here as in Routine 8: commas are
                             ' removed from the data first, then "#" becomes the separator.
                             tmpstr = tmpstr.Replace("#", ",")
-                            tmpstr = tmpstr.Replace("'", ",")
+                            tmpstr = tmpstr.Replace("'", "")
                             WriteToDebug("TempStr:" & tmpstr)
 
                             'GET A UNIQUE RECORD INITIATED HERE AND SEE IF I CAN USE IT TO REDUCE DATA BEING PUT INTO THE FILE 
@@ -515,15 +520,6 @@ Partial Public Class frmMain
                             End If
                             TmpCheck.DatetimeOfCall = tmpdatex.ToString("yyyy-MM-dd HH:mm:ss")
                             TmpCheck.CompleteRec = tmpstr
-                            'Finally update the last_call variable here for the next search
-                            Try
-                                ' As in Routine 8, the position moves forward before the row is
-                                ' checked or written.
-                                TheConnection.LastCollectedValue = oDS.Tables(0).Rows(i).Item("unique_id").ToString
-                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                            Catch ex As Exception
-
-                            End Try
 
 
                             'NOW FOR THE NEW CHECKING OF THE RECORD --------------------------------------------------------
@@ -558,10 +554,10 @@ Partial Public Class frmMain
 
                             If AlreadySent = False Then
                                 'This is the first record of it's type
-                                TmpCheck.DateAdded = Now
-                                Checklist_Working.Add(TmpCheck)
                                 'NOW FOR THE NOTIFICATION
                                 My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", tmpstr & vbCrLf, True, System.Text.Encoding.ASCII)
+                                TmpCheck.DateAdded = Now
+                                Checklist_Working.Add(TmpCheck)
                                 UpdateScreenText("Sending To Dranolia", True)
                                 WriteToDebug("Sent data:" & tmpstr)
                                 TheConnection.CallCount += 1
@@ -569,7 +565,19 @@ Partial Public Class frmMain
                             Else
                                 UpdateScreenText("Already Sent Record", False)
                             End If
+                            'Finally update the last_call variable here for the next search
+                            Try
+                                ' As in Routine 8, the position moves forward once the row is
+                                ' written or found already sent.
+                                TheConnection.LastCollectedValue = oDS.Tables(0).Rows(i).Item("unique_id").ToString
+                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+                            Catch ex As Exception
 
+                            End Try
+                            Catch ex As IO.IOException
+                                ' A line that cannot be written ends the batch here, so the next
+                                ' poll reads this row and the ones after it again.
+                                Exit For
                         Catch ex2 As Exception
 
                         End Try
@@ -586,10 +594,11 @@ Partial Public Class frmMain
             End If
             CheckForFileMoving()
         Catch oerr As Exception
-
+            UpdateScreenText("Problem sending data - Routine 9" & vbCrLf & "Full Exception -> " & oerr.Message, True)
+            iCnt = 0
         End Try
 
-        ' Rows fetched, or 0 on no data or on connection failure.
+        ' Rows fetched, or 0 on no data or on connection or processing failure.
         Return iCnt
 
     End Function

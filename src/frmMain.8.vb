@@ -105,8 +105,10 @@ Partial Public Class frmMain
             connection.Open()
             dadapter.Fill(dset, "GetDataFromPBX")
             connection.Close()
+            ReplaceHashInValues(dset.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", False)
         Catch ex As Exception
+            connection.Close()
             WriteToDebug("Prob=>" & ex.Message)
             UpdateScreenText("Problem getting data from MyPBX - Routine 10" & vbNewLine & "Full Exception -> " & ex.Message, True)
 
@@ -214,7 +216,7 @@ Partial Public Class frmMain
 
 
 
-                            ' Commas, line breaks and double quotes are stripped before # becomes
+                            ' Commas, line breaks and quotes are stripped before # becomes
                             ' the separator. A comma from the data therefore can't split a field,
                             ' and each record stays on one line.
                             aryDatFromSQL = aryDatFromSQL.Replace(",", "")
@@ -224,11 +226,15 @@ Partial Public Class frmMain
                             aryDatFromSQL = aryDatFromSQL.Replace("""", "")
 
                             aryDatFromSQL = aryDatFromSQL.Replace("#", ",")
-                            aryDatFromSQL = aryDatFromSQL.Replace("'", ",")
+                            aryDatFromSQL = aryDatFromSQL.Replace("'", "")
 
                             WriteToDebug("TempStr:" & aryDatFromSQL)
 
 
+                            ' Appended as ASCII to the file in the application folder, one record
+                            ' per line.
+                            My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", aryDatFromSQL & vbNewLine, True, System.Text.Encoding.ASCII)
+                            ' The position moves only once the line is written.
                             Try
 
                                 TheConnection.LastCollectedValue = dset.Tables(0).Rows(recCount).Item("end_epoch").ToString
@@ -238,10 +244,6 @@ Partial Public Class frmMain
                             End Try
 
 
-                            ' Appended as ASCII to the file in the application folder, one record
-                            ' per line.
-                            My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", aryDatFromSQL & vbNewLine, True, System.Text.Encoding.ASCII)
-
                             UpdateScreenText("Sending To Dranolia", True)
                             WriteToDebug("Sent data:" & aryDatFromSQL)
 
@@ -249,6 +251,10 @@ Partial Public Class frmMain
                             TheConnection.CallCount = TheConnection.CallCount + 1
                             TheConnection.lastCollected = Now
 
+                        Catch ex As IO.IOException
+                            ' A line that cannot be written ends the batch here, so the next poll
+                            ' reads this row and the ones after it again.
+                            Exit For
                         Catch ex As Exception
 
 
@@ -268,7 +274,8 @@ Partial Public Class frmMain
             End If
             CheckForFileMoving()
         Catch ex As Exception
-
+            UpdateScreenText("Problem sending data - Routine 10" & vbNewLine & "Full Exception -> " & ex.Message, True)
+            counter = 0
         End Try
 
         Return counter
@@ -375,9 +382,11 @@ Partial Public Class frmMain
             dadapter.Fill(dset, "GetDataFromPBX")
             WriteToDebug("Filling complete")
             connection.Close()
+            ReplaceHashInValues(dset.Tables("GetDataFromPBX"))
             WriteToDebug("Closed")
             UpdateScreenText("Connected!!!", False)
         Catch ex As Exception
+            connection.Close()
             WriteToDebug("Prob=>" & ex.Message)
             If ex.InnerException IsNot Nothing Then
                 WriteToDebug("INNER=>" & ex.InnerException.Message)
@@ -441,18 +450,10 @@ Partial Public Class frmMain
                             aryDatFromSQL = aryDatFromSQL.Replace("""", "")
 
                             aryDatFromSQL = aryDatFromSQL.Replace("#", ",")
-                            aryDatFromSQL = aryDatFromSQL.Replace("'", ",")
+                            aryDatFromSQL = aryDatFromSQL.Replace("'", "")
 
                             WriteToDebug("TempStr:" & aryDatFromSQL)
 
-
-                            Try
-
-                                TheConnection.LastCollectedValue = dset.Tables(0).Rows(recCount).Item("CallID").ToString
-                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                            Catch ex3 As Exception
-
-                            End Try
 
                             Dim TempDupObject As New DuplicateChecking
                             TempDupObject.uniqueid = dset.Tables(0).Rows(recCount).Item("CallID").ToString
@@ -493,10 +494,9 @@ Partial Public Class frmMain
                             If FoundDup = False Then
                                 ' DateAdded is set only here. It is the age used when the list is
                                 ' trimmed.
+                                My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", aryDatFromSQL & vbNewLine, True, System.Text.Encoding.ASCII)
                                 TempDupObject.DateAdded = Now
                                 Checklist_Working.Add(TempDupObject)
-
-                                My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp", aryDatFromSQL & vbNewLine, True, System.Text.Encoding.ASCII)
 
                                 UpdateScreenText("Sending To Dranolia", True)
                                 WriteToDebug("Sent data:" & aryDatFromSQL)
@@ -507,8 +507,19 @@ Partial Public Class frmMain
                             Else
                                 UpdateScreenText("Already Sent Record", False)
                             End If
+                            ' The position moves once the row is written or found already sent.
+                            Try
 
+                                TheConnection.LastCollectedValue = dset.Tables(0).Rows(recCount).Item("CallID").ToString
+                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+                            Catch ex3 As Exception
 
+                            End Try
+
+                        Catch ex As IO.IOException
+                            ' A line that cannot be written ends the batch here, so the next poll
+                            ' reads this row and the ones after it again.
+                            Exit For
                         Catch ex As Exception
                             WriteToDebug("Problem in the data interp---EX=" & ex.Message)
                         End Try
@@ -528,7 +539,8 @@ Partial Public Class frmMain
             End If
             CheckForFileMoving()
         Catch ex As Exception
-
+            UpdateScreenText("Problem sending data - Routine 11" & vbNewLine & "Full Exception -> " & ex.Message, True)
+            counter = 0
         End Try
 
         Return counter

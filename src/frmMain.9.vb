@@ -91,8 +91,10 @@ Partial Public Class frmMain
             cn.Open()
             sqlDta.Fill(dts, "GetDataFromPBX")
             cn.Close()
+            ReplaceHashInValues(dts.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", True)
         Catch ex As Exception
+            cn.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message, True)
             ' The pause keeps the error on screen for a second before the poll returns 0.
             Thread.Sleep(1000)
@@ -181,20 +183,6 @@ Partial Public Class frmMain
                                 ' and that value is what the duplicate check compares.
                                 CheckingRec.DatetimeOfCall = DTCallTmp
                                 CheckingRec.CompleteRec = strWrite
-                                Try
-                                    If Not IsDBNull(dts.Tables(0).Rows(xx).Item("id")) Then
-                                        ' The resume point moves forward for every Dial row,
-                                        ' duplicates included, but never for non-Dial rows. It is
-                                        ' only persisted by Save_TempData after the whole batch.
-                                        TheConnection.LastCollectedValue = dts.Tables(0).Rows(xx).Item("id").ToString
-                                    Else
-                                        'Else do nothing.
-                                    End If
-                                    WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-
-                                Catch ex As Exception
-                                    'Do nothing
-                                End Try
                                 Dim UniqueBlock As Boolean = False
                                 For xv As Integer = Checklist_Working.Count - 1 To 0 Step -1
                                     Dim tmpCheck As New DuplicateChecking
@@ -228,8 +216,6 @@ Partial Public Class frmMain
                                 If UniqueBlock = False Then
                                     ' DateAdded sets the eviction order used when the buffer is
                                     ' full.
-                                    CheckingRec.DateAdded = Now
-                                    Checklist_Working.Add(CheckingRec)
                                     '*************************************************************************************************
                                     UpdateScreenText("Sending to Dranolia", True)
                                     ' xx is zero-based and counts every fetched row, so progress
@@ -240,12 +226,33 @@ Partial Public Class frmMain
                                     ' Lines are appended in ASCII, so characters outside that
                                     ' range are written as '?'.
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\" & "w_db_DatabaseCDR.tmp", strWrite & vbNewLine, True, System.Text.Encoding.ASCII)
+                                    CheckingRec.DateAdded = Now
+                                    Checklist_Working.Add(CheckingRec)
                                     TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
                                 End If
+                                Try
+                                    If Not IsDBNull(dts.Tables(0).Rows(xx).Item("id")) Then
+                                        ' The resume point moves forward for every Dial row once it
+                                        ' is written or found already sent, but never for non-Dial
+                                        ' rows. It is only persisted by Save_TempData after the
+                                        ' whole batch.
+                                        TheConnection.LastCollectedValue = dts.Tables(0).Rows(xx).Item("id").ToString
+                                    Else
+                                        'Else do nothing.
+                                    End If
+                                    WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+
+                                Catch ex As Exception
+                                    'Do nothing
+                                End Try
                             Else
                                 WriteToDebug("Got a non Dial Event:" & dts.Tables(0).Rows(xx).Item("id").ToString & "|" & "EVENT NAME=" & dts.Tables(0).Rows(xx).Item("lastapp").ToString())
                             End If
+                        Catch ex As IO.IOException
+                            ' A line that cannot be written ends the batch here, so the next poll
+                            ' reads this row and the ones after it again.
+                            Exit For
                         Catch ex As Exception
                             WriteToDebug("Problem in Catch R12.Ex=" & ex.Message)
                         End Try
@@ -270,7 +277,8 @@ Partial Public Class frmMain
             ' when the connection failed.
             CheckForFileMoving()
         Catch ex As Exception
-
+            UpdateScreenText("Problem sending data - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message, True)
+            dblUpdateCount = 0
         End Try
 
 DisplayandEnd:
@@ -337,6 +345,7 @@ DisplayandEnd:
             cn.Close()
             UpdateScreenText("Connected!!!", True)
         Catch ex As Exception
+            cn.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message, True)
             Thread.Sleep(1000)
             WriteToDebug("Problem getting data from Yaestar - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message)

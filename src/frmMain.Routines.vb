@@ -81,8 +81,10 @@ Partial Public Class frmMain
             connection_to_db.Open()
             da.Fill(ds, "GetDataFromPBX")
             connection_to_db.Close()
+            ReplaceHashInValues(ds.Tables("GetDataFromPBX"))
             UpdateScreenText("Connected!!!", False)
         Catch ex As Exception
+            connection_to_db.Close()
             UpdateScreenText("Problem getting data from MyPBX - Routine 3" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Return 0
         End Try
@@ -184,15 +186,6 @@ Partial Public Class frmMain
                             NewFortyDigitAddition.DatetimeOfCall = CDate(DTDateTime.ToString("yyyy-MM-dd HH:mm:ss"))
                             NewFortyDigitAddition.CompleteRec = TempStr
 
-                            Try
-                                ' The watermark moves for every row, including duplicates, and
-                                ' before the duplicate check. After the loop it holds the id of
-                                ' the last row in connect_time order.
-                                TheConnection.LastCollectedValue = ds.Tables(0).Rows(i)("id").ToString
-                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
-                            Catch ex As Exception
-                            End Try
-
                             Dim AlreadyDone As Boolean = False
                             For listid As Integer = Checklist_Working.Count - 1 To 0 Step -1
                                 Dim XC As New DuplicateChecking
@@ -221,12 +214,12 @@ Partial Public Class frmMain
                             End If
 
                             If AlreadyDone = False Then
-                                NewFortyDigitAddition.DateAdded = Now
-                                Checklist_Working.Add(NewFortyDigitAddition)
                                 ' The line is appended in ASCII, so non-ASCII characters in names
                                 ' or numbers are written as '?'.
                                 My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp",
                                 TempStr & vbCrLf, True, System.Text.Encoding.ASCII)
+                                NewFortyDigitAddition.DateAdded = Now
+                                Checklist_Working.Add(NewFortyDigitAddition)
 
                                 UpdateScreenText("Sending To Dranolia", True)
                                 WriteToDebug("Sent data:" & TempStr)
@@ -235,6 +228,18 @@ Partial Public Class frmMain
                             Else
                                 UpdateScreenText("Already Sent Record", False)
                             End If
+                            Try
+                                ' The watermark moves for every row, including duplicates, once its
+                                ' line is written. After the loop it holds the id of the last row
+                                ' in connect_time order.
+                                TheConnection.LastCollectedValue = ds.Tables(0).Rows(i)("id").ToString
+                                WriteToDebug("Updating Lastuniqueid:" & TheConnection.LastCollectedValue.ToString)
+                            Catch ex As Exception
+                            End Try
+                        Catch ex As IO.IOException
+                            ' A line that cannot be written ends the batch here, so the next poll
+                            ' reads this row and the ones after it again.
+                            Exit For
                         Catch ex As Exception
                         End Try
                     End If
@@ -253,10 +258,11 @@ Partial Public Class frmMain
             CheckForFileMoving()
 
         Catch ex As Exception
-
+            UpdateScreenText("Problem sending data - Routine 3" & vbCrLf & "Full Exception -> " & ex.Message, True)
+            totalrows = 0
         End Try
-        ' This is the number of rows fetched, duplicates included. A connection failure also
-        ' returns 0.
+        ' This is the number of rows fetched, duplicates included. A connection or processing
+        ' failure returns 0.
         Return totalrows
     End Function
 
@@ -349,8 +355,10 @@ Partial Public Class frmMain
             WriteToDebug("Filling Dataset")
             da.Fill(ds, "microsoft_lnyc")
             connection_to_db.Close()
+            ReplaceHashInValues(ds.Tables("microsoft_lnyc"))
             WriteToDebug("Connection Closed")
         Catch ex As Exception
+            connection_to_db.Close()
             WriteToDebug("Got Error:" & ex.Message)
             ' -10 tells a failed connection or query apart from 0 rows found.
             Return -10
@@ -369,7 +377,7 @@ Partial Public Class frmMain
                     If ds.Tables("microsoft_lnyc").Columns.Count >= 19 Then
                         WriteToDebug("Got Correct columns")
                         Try
-                            If Not IsDBNull(ds.Tables(0).Rows(i)("Dateandtime").ToString) Or Not IsDBNull(ds.Tables(0).Rows(i)("Endtime").ToString) Then
+                            If Not IsDBNull(ds.Tables(0).Rows(i)("Dateandtime")) Or Not IsDBNull(ds.Tables(0).Rows(i)("Endtime")) Then
 
                                 TempStr &= ds.Tables(0).Rows(i)("PK_SessionID").ToString & "#"
                                 TempStr &= ds.Tables(0).Rows(i)("Ringtime").ToString & "#"
@@ -397,14 +405,16 @@ Partial Public Class frmMain
                                     ' 13/01/2016 4:51:08 PM
 
                                     Dim tmpdt As Date
-                                    Dim datetimetemp2 As String = ds.Tables(0).Rows(i)("Dateandtime").ToString
+                                    ' The text is made from the date itself, so the positions
+                                    ' below hold whatever the regional date format is.
+                                    Dim datetimetemp2 As String = datetimetemp.ToString("yyyy-MM-dd HH:mm:ss")
 
                                     WriteToDebug("tmpst " & datetimetemp2)
 
                                     'This is an EXCELLENT example of how to manually build a date wtih Time
                                     tmpdt = New Date(CInt(Mid(datetimetemp2, 1, 4)), CInt(Mid(datetimetemp2, 6, 2)), CInt(Mid(datetimetemp2, 9, 2)), CInt(Mid(datetimetemp2, 12, 2)), CInt(Mid(datetimetemp2, 15, 2)), CInt(Mid(datetimetemp2, 18, 2)))
-                                    ' This handles 12-hour text. For example, hour 04 with PM
-                                    ' becomes 16. Hour 12 PM is left as it is.
+                                    ' The text above is in 24-hour form, so it holds no PM and
+                                    ' this correction does not apply.
                                     If datetimetemp2.Contains("PM") Then
                                         WriteToDebug("There is PM")
                                         If tmpdt.Hour < 12 Then
@@ -496,8 +506,6 @@ Partial Public Class frmMain
 
                                 If AlreadyDone = False Then
                                     WriteToDebug("Got a new record")
-                                    NewFortyDigitAddition.DateAdded = Now
-                                    Checklist_Working.Add(NewFortyDigitAddition)
                                     UpdateScreenText("Sending to Dranolia", True)
                                     ' A progress message is shown at rows 0, 25, 50 and so on.
                                     If ((i Mod 25) = 0) Then
@@ -505,6 +513,10 @@ Partial Public Class frmMain
                                     End If
                                     My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp",
                                     TempStr & vbCrLf, True, System.Text.Encoding.ASCII)
+                                    ' Listed only once written, so a line that could not be
+                                    ' written is written when the 8 hours are read again.
+                                    NewFortyDigitAddition.DateAdded = Now
+                                    Checklist_Working.Add(NewFortyDigitAddition)
                                     TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
                                 End If

@@ -404,8 +404,8 @@ Partial Public Class frmMain
 
             End Try
         End If
-        ' The heading is appended to the existing caption rather than replacing it.
-        Me.Text = Me.Text & TheMainHeading & version
+        ' The caption is replaced, so a reload does not repeat the heading.
+        Me.Text = TheMainHeading & version
         'Working out whether to use win authentication
         If My.Computer.FileSystem.FileExists("w_db_WinAu.tis") Then
             Try
@@ -518,12 +518,14 @@ Partial Public Class frmMain
                             If TheSplitString.Count = 4 Then
                                 Dim TmpWorking As New DuplicateChecking
                                 TmpWorking.uniqueid = TheSplitString(0)
-                                ' A date that won't parse ends the whole read silently.
-                                ' Records added before it stay in the list unsorted.
-                                TmpWorking.DatetimeOfCall = CDate(TheSplitString(1))
-                                TmpWorking.CompleteRec = TheSplitString(2)
-                                TmpWorking.DateAdded = CDate(TheSplitString(3))
-                                Checklist_Working.Add(TmpWorking)
+                                ' A line whose dates won't parse is skipped, and the read goes on.
+                                Try
+                                    TmpWorking.DatetimeOfCall = CDate(TheSplitString(1))
+                                    TmpWorking.CompleteRec = TheSplitString(2)
+                                    TmpWorking.DateAdded = CDate(TheSplitString(3))
+                                    Checklist_Working.Add(TmpWorking)
+                                Catch ex As Exception
+                                End Try
                             End If
                         Loop
                     End Using

@@ -212,7 +212,8 @@ Public Class frmSettings
             foundError = True
             txtdatabasename.BackColor = Color.Red
         End If
-        If txtpassword.Text.TrimStart.TrimEnd = "" Then
+        ' With Windows authentication the user name and password boxes are disabled and not needed.
+        If txtpassword.Text.TrimStart.TrimEnd = "" And Not chkUseWindowsAuth.Checked Then
             foundError = True
             txtpassword.BackColor = Color.Red
         End If
@@ -224,7 +225,7 @@ Public Class frmSettings
             foundError = True
             txttablename.BackColor = Color.Red
         End If
-        If txtusername.Text.TrimStart.TrimEnd = "" Then
+        If txtusername.Text.TrimStart.TrimEnd = "" And Not chkUseWindowsAuth.Checked Then
             foundError = True
             txtusername.BackColor = Color.Red
         End If

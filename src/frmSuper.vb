@@ -116,11 +116,12 @@ Public Class frmSuper
             End If
             IO.File.Create("w_db_qs.tis").Close()
             Try
-                ' CInt rejects non-numeric text such as "abc", and the message is shown. CInt also
-                ' rounds, so 1500.6 is stored as 1501.
+                ' CInt rejects non-numeric text such as "abc": the message is shown and the box is
+                ' unticked, which removes the file. CInt also rounds, so 1500.6 is stored as 1501.
                 io.file.WriteAllText("w_db_qs.tis", CStr(CInt(format)))
             Catch ex As Exception
                 MessageBox.Show("Please use a valid number")
+                chkBoxSuper6.Checked = False
             End Try
         End If
         If chkBoxSuper6.Checked = False Then

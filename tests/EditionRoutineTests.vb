@@ -57,19 +57,22 @@ Public Class EditionRoutineTests
     End Sub
 
     Private Shared Function R6Row(seq As Integer, tenant As String, result As String) As String
-        Return "INSERT INTO r6.calls VALUES ('" & tenant & "', " & seq & ", 1, 'in', 'v', 'u1', '" & result & "', NULL, 16, 'a', 'p1', '0400', '0400', '201', 'Ann', '201', '2026-03-01 10:00:00', NULL, '2026-03-01 10:01:00', '2026-03-01 10:01:05', " & seq & ");"
+        Return "INSERT INTO r6.calls VALUES ('" & tenant & "', " & seq & ", 1, 'in', 'v', 'u1', '" & result & "', NULL, 16, 'a', 'p1', '*21#', '0400', '201', 'Ann', '201', '2026-03-01 10:00:00', NULL, '2026-03-01 10:01:00', '2026-03-01 10:01:05', " & seq & ");"
     End Function
 
     <Fact>
     Public Sub Routine6CountsEachCallOnceAndRereadsFiveBack()
         CleanFolder()
         NewMariaDb("r6", "CREATE TABLE calls (c_tenant_id VARCHAR(10), c_id INT, c_seq INT, c_direction VARCHAR(5), c_type VARCHAR(5), c_pbxuser VARCHAR(10), c_result VARCHAR(10), c_rescode INT, c_q850code INT, c_ars VARCHAR(5), c_phoneid VARCHAR(10), c_number VARCHAR(20), c_real_number VARCHAR(20), c_pbx_number VARCHAR(20), c_user VARCHAR(20), c_real_pbx_number VARCHAR(20), c_start DATETIME, c_start_talking DATETIME, c_end DATETIME, InsertedDateTime DATETIME, Man_seq INT);" &
-                   R6Row(1, "t1", "ok") & R6Row(2, "t2", "ok") & R6Row(3, "t1", "ok"))
+                   "INSERT INTO r6.calls (c_id, Man_seq) VALUES (0, 0);" & R6Row(1, "t1", "ok") & R6Row(2, "t2", "ok") & R6Row(3, "t1", "ok"))
         File.WriteAllText("UseAllFields.txt", "t1")
-        Dim f = Start(6, "0", "r6", "calls")
+        Dim f = Start(6, "3307", "r6", "calls")
         Try
-            Assert.Equal({"t1,1,1,in,v,u1,ok,a,16,ISDBNULL,p1,0400,0400,201,Ann,201,2026-03-01 10:00:00,ISDBNULL,2026-03-01 10:01:00,2026-03-01 10:01:05,1,",
-                          "t1,3,1,in,v,u1,ok,a,16,ISDBNULL,p1,0400,0400,201,Ann,201,2026-03-01 10:00:00,ISDBNULL,2026-03-01 10:01:00,2026-03-01 10:01:05,3,"}, Run(f, 6))
+            ' Nothing listens on the port set: the routine reads nothing.
+            Assert.Empty(Run(f, 6))
+            f.TheConnection.Port = "3306"
+            Assert.Equal({"t1,1,1,in,v,u1,ok,a,16,ISDBNULL,p1,*21_,0400,201,Ann,201,2026-03-01 10:00:00,ISDBNULL,2026-03-01 10:01:00,2026-03-01 10:01:05,1,",
+                          "t1,3,1,in,v,u1,ok,a,16,ISDBNULL,p1,*21_,0400,201,Ann,201,2026-03-01 10:00:00,ISDBNULL,2026-03-01 10:01:00,2026-03-01 10:01:05,3,"}, Run(f, 6))
             Assert.Equal(2D, f.TheConnection.CallCount)
             Assert.Equal("-2", f.TheConnection.LastCollectedValue)
             Assert.Equal(2, Run(f, 6).Count)

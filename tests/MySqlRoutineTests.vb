@@ -36,8 +36,8 @@ Public Class MySqlRoutineTests
                    "(23, 3, '" & Ago(30) & "', '', '202', '*074', '', '', '', 'Dial', '', 1, 1, '', '', '', '', 'u23');")
         File.WriteAllText("w_db_Lastid.tis", Ago(60))
         File.WriteAllText("s-series.tis", "")
-        File.WriteAllText("w_DND_On.tis", "*74")
-        File.WriteAllText("w_DND_OFF.tis", "*074")
+        File.WriteAllText("w_DND_On.tis", "*74" & vbCrLf)
+        File.WriteAllText("w_DND_OFF.tis", "*074" & vbCrLf)
         Dim f = Start(1, "r1", "cdr")
         Try
             Dim lines = Poll(f)
@@ -83,6 +83,15 @@ Public Class MySqlRoutineTests
             ' A call over 10 hours old is keyed on the current time: the next poll comes a second later.
             Threading.Thread.Sleep(1100)
             Assert.Single(Poll(f))
+            MariaDb("INSERT INTO r3.cdr SELECT 2, 'c2', CLI, CLD, connect_time, 16, 'a2', 1, 7, 'k2', 8, 60, 'in2' FROM r3.cdr; INSERT INTO r3.cdr SELECT 3, 'c3', CLI, CLD, connect_time, 16, 'a3', 1, 7, 'k3', 8, 60, 'in3' FROM r3.cdr WHERE id = 1;")
+            ' While another program holds the output file, no row is written and the watermark stays.
+            Using locked As New FileStream(Path.Combine(Dir, "w_db_DatabaseCDR.tmp"), FileMode.Append, FileAccess.Write, FileShare.None)
+                f.TheConnection.nextquerydatetime = Now.AddSeconds(-1)
+                CallPrivate(f, "tmrdatacheck_Tick", f, EventArgs.Empty)
+            End Using
+            Assert.Single(Collected())
+            Assert.Equal("1", File.ReadAllText("w_db_Lastid.tis"))
+            Assert.Equal(3, Poll(f).Count)
         Finally
             StopMain(f)
         End Try
@@ -92,10 +101,10 @@ Public Class MySqlRoutineTests
     Public Sub Routine7CollectsNewRowsOnce()
         CleanFolder()
         Dim t = Ago(10), a = Ago(9.5)
-        NewMariaDb("r7", R7Table & "INSERT INTO calls VALUES (5, 'out', 12, 4, 'Acme', '201', 'o', 'SIP/1', 2, '" & t & "', '" & a & "', 60, 'ANS', 0.30, 'Dial', '201', 'c5', 16);")
+        NewMariaDb("r7", R7Table & "INSERT INTO calls VALUES (5, 'out', 12, 4, 'O''Brien ""Acme""', '201', 'o', 'SIP/1', 2, '" & t & "', '" & a & "', 60, 'ANS', 0.30, 'Dial', '201', 'c5', 16);")
         Dim f = Start(7, "r7", "calls")
         Try
-            Assert.Equal({t & "," & a & ",out,12,4,Acme,201,o,SIP/1,2,60,ANS,0.30,Dial,201,5,16,"}, Poll(f))
+            Assert.Equal({t & "," & a & ",out,12,4,OBrien Acme,201,o,SIP/1,2,60,ANS,0.30,Dial,201,5,16,"}, Poll(f))
             Assert.Equal("5", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Poll(f))
         Finally
@@ -108,12 +117,12 @@ Public Class MySqlRoutineTests
         CleanFolder()
         Dim t = Ago(10), e = Ago(9)
         NewMariaDb("r8", "CREATE TABLE cdr (ID INT, calldate DATETIME, callend DATETIME, duration INT, connect_duration INT, progress_time INT, first_rtp_time INT, caller VARCHAR(20), caller_domain VARCHAR(20), caller_reverse VARCHAR(20), callername VARCHAR(20), callername_reverse VARCHAR(20), called VARCHAR(20), called_domain VARCHAR(20), called_reverse VARCHAR(20), sipcallerip INT, sipcallerport INT, sipcalledip INT, sipcalledport INT, whohanged VARCHAR(10), bye INT, lastSIPresponse_id INT, lastSIPresponseNum INT, reason_sip_cause INT, reason_sip_text_id INT, reason_q850_cause INT, reason_q850_text_id INT, sighup INT, dscp INT);" &
-                   "INSERT INTO cdr VALUES (10, '" & t & "', '" & e & "', 60, 50, 2, 3, '201', 'a.b', '102', 'Ann', 'nnA', '0400', 'c.d', '0040', 111, 5060, 222, 5061, 'caller', 1, 4, 200, 16, 5, 16, 6, 0, 46);")
+                   "INSERT INTO cdr VALUES (10, '" & t & "', '" & e & "', 60, 50, 2, 3, '201', 'a.b', '102', 'Ann', 'nnA', '0400', 'c.d', '0040', 111, 5060, 222, 5061, 'caller''s', 1, 4, 200, 16, 5, 16, 6, 0, 46);")
         Dim f = Start(8, "r8", "cdr")
         Try
             Dim lines = Poll(f)
             Assert.Single(lines)
-            Assert.StartsWith(t & "," & e & ",111,60,50,2,3,201,a.b,102,Ann,nnA,0400,c.d,0040,111,5060,222,5061,caller,", lines(0))
+            Assert.StartsWith(t & "," & e & ",111,60,50,2,3,201,a.b,102,Ann,nnA,0400,c.d,0040,111,5060,222,5061,callers,1,", lines(0))
             Assert.Equal("10", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Poll(f))
         Finally
@@ -155,12 +164,12 @@ Public Class MySqlRoutineTests
     Public Sub Routine13StartsAtTheNewestRowAndJoinsTheClip()
         CleanFolder()
         Dim t = Ago(5)
-        Dim row = "INSERT INTO cdr_cleaned VALUES ({0}, '{1}', '" & t & "', '201', '0400', 't1', 'Ann', 't2', 'Bob', 'f', '1', 'out', 'ANSWERED', 0, 60, 55, 5);"
+        Dim row = "INSERT INTO cdr_cleaned VALUES ({0}, '{1}', '" & t & "', '201', '*21#', 't1', 'Ann', 't2', 'Bob', 'f', '1', 'out', 'ANSWERED', 0, 60, 55, 5);"
         NewMariaDb("cdr", "CREATE TABLE cdr_cleaned (id INT, uid VARCHAR(20), Datetime DATETIME, src VARCHAR(20), dst VARCHAR(20), srctrunk VARCHAR(20), srcname VARCHAR(20), dsttrunk VARCHAR(20), dstname VARCHAR(20), call_flow VARCHAR(10), call_flow_number VARCHAR(10), Call_type VARCHAR(10), disposition VARCHAR(20), is_group INT, duration INT, talk_duration INT, Ring_duration INT);" &
                    "CREATE TABLE cdr_clip (uid VARCHAR(20), accountcode VARCHAR(10)); INSERT INTO cdr_clip VALUES ('u3', '7788');" & String.Format(row, 1, "u1") & String.Format(row, 2, "u3"))
         Dim f = Start(13, "cdr", "cdr_cleaned")
         Try
-            Assert.Equal({"2," & t & ",201,0400,t1,Ann,t2,Bob,f,1,out,ANSWERED,0,60,55,5,u3,7788,"}, Poll(f))
+            Assert.Equal({"2," & t & ",201,*21_,t1,Ann,t2,Bob,f,1,out,ANSWERED,0,60,55,5,u3,7788,"}, Poll(f))
             MariaDb("INSERT INTO cdr.cdr_cleaned VALUES (3, 'u9', '" & Ago(1) & "', '', '', '', '', '', '', '', '', '', '', 0, 1, 1, 0);")
             Dim lines = Poll(f)
             Assert.Equal(2, lines.Count)
@@ -175,7 +184,8 @@ Public Class MySqlRoutineTests
     Public Sub TenantListsKeepOnlyTheirCalls()
         CleanFolder()
         Dim t = Ago(20)
-        NewMariaDb("r2", R2Table & "INSERT INTO cdr VALUES ('" & t & "', '', '301', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u1', 'uf', 3, 1.20, '')," &
+        NewMariaDb("r2", R2Table & "INSERT INTO cdr VALUES ('" & Ago(21) & "', '', '300', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u0', 'uf', NULL, 0, '')," &
+                   "('" & t & "', '', '301', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u1', 'uf', 3, 1.20, '')," &
                    "('" & Ago(19) & "', '', '302', '0400', '', '', '', 'Dial', '', 45, 30, '', 3, '', 'u2', 'uf', 5, 2.00, '');")
         File.WriteAllText("w_db_Lastid.tis", Ago(60))
         File.WriteAllText("UseAllFields.txt", "3")

@@ -84,8 +84,8 @@ Public Class SqlServerRoutineTests
         CleanFolder()
         Dim server = StartStandIn("CREATE TABLE SessionDetails (SessionIdTime TEXT, InviteTime TEXT, ResponseTime TEXT, SessionEndTime TEXT, ServerId TEXT, User1Id INTEGER, User2Id INTEGER, ResponseCode INTEGER, DiagnosticId INTEGER);" &
             "CREATE TABLE Users (UserId INTEGER, UserUri TEXT); CREATE TABLE VoipDetails (SessionIdTime TEXT, FromNumberId INTEGER, ConnectedNumberId INTEGER); CREATE TABLE Phones (PhoneId INTEGER, PhoneUri TEXT);" &
-            "INSERT INTO SessionDetails VALUES ('2026-03-01 10:00:00', '2026-03-01 10:00:00', '2026-03-01 10:00:05', '2026-03-01 10:01:05', 'S1', 1, 2, 200, 0), ('2026-03-01 11:00:00', '2026-03-01 11:00:00', '2026-03-01 11:00:05', '2026-03-01 11:01:05', 'S1', 1, 2, 200, 0);" &
-            "INSERT INTO Users VALUES (1, 'ann@example.com'), (2, 'tel:0299998888'); INSERT INTO VoipDetails VALUES ('2026-03-01 10:00:00', 10, 11), ('2026-03-01 11:00:00', 10, 99);" &
+            "INSERT INTO SessionDetails VALUES ('2026-03-01 10:00:00', '2026-03-01 10:00:00', '2026-03-01 10:00:05', '2026-03-01 10:01:05', 'S1', 1, 2, 200, 0), ('2026-03-01 11:00:00', '2026-03-01 11:00:00', '2026-03-01 11:00:05', '2026-03-01 11:01:05', 'S1', 1, 2, 200, 0), ('2026-03-01 09:00:00', '2026-03-01 09:00:00', NULL, NULL, 'S1', 1, 2, 487, 0);" &
+            "INSERT INTO Users VALUES (1, 'ann@example.com'), (2, 'tel:0299998888'); INSERT INTO VoipDetails VALUES ('2026-03-01 10:00:00', 10, 11), ('2026-03-01 11:00:00', 10, 99), ('2026-03-01 09:00:00', 10, 11);" &
             "INSERT INTO Phones VALUES (10, 'tel:+61299990201'), (11, 'tel:0299998888');")
         WriteSettings(4, "1433", "LcsCDR", "SessionDetails", "sa", "secret")
         File.WriteAllText("w_db_Lastid.tis", "2026-03-01 00:00:00")
