@@ -50,6 +50,13 @@ Public Class DialogTests
             user.Text = ""
             Control(Of Button)(s, "btnSave").PerformClick()
             Assert.Equal(Color.Red, user.BackColor)
+            ' With Windows authentication no user name or password is needed.
+            routine.SelectedIndex = 4
+            Control(Of CheckBox)(s, "chkUseWindowsAuth").Checked = True
+            Control(Of TextBox)(s, "txtpassword").Text = ""
+            Assert.False(CBool(CallPrivate(s, "validateTheUsersData")))
+            Control(Of CheckBox)(s, "chkUseWindowsAuth").Checked = False
+            Control(Of TextBox)(s, "txtpassword").Text = "x"
             user.Text = "u"
             ip.Text = "pbxhost"
             WhenShown("MessageBoxForm", Sub(m) m.DialogResult = DialogResult.No)

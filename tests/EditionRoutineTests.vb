@@ -98,6 +98,8 @@ Public Class EditionRoutineTests
             Assert.Equal({t & ",201,0400,60,50,out,"}, Run(f, 9))
             Assert.Equal("7", File.ReadAllText("w_db_Lastid.tis"))
             MariaDb("INSERT INTO r9.calls VALUES (8, '" & t & "', '202', '0401', 5, 0, 'in');")
+            Assert.Single(WhileOutputLocked(Sub() CallPrivate(f, "GoAndCheckForData_Routine9")))
+            Assert.Equal("7", f.TheConnection.LastCollectedValue)
             Assert.Equal({t & ",201,0400,60,50,out,", t & ",202,0401,5,0,in,"}, Run(f, 9))
         Finally
             StopMain(f)
@@ -125,6 +127,10 @@ Public Class EditionRoutineTests
             Assert.Equal({"1700000001,a.example,ISDBNULL,outbound,201,0400,2026-03-01 09:00:00,60,50,a,"}, Run(f, 10))
             Assert.Equal("1700000001", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Run(f, 10))
+            Postgres("calteren", "INSERT INTO fpbx.v_xml_cdr VALUES (1700000002, 'a.example', NULL, 'inbound', '202', '0400', '2026-03-01 11:00:00', 6, 5, 'a', '99');")
+            Assert.Single(WhileOutputLocked(Sub() CallPrivate(f, "GoAndCheckForData_Routine10")))
+            Assert.Equal("1700000001", f.TheConnection.LastCollectedValue)
+            Assert.Equal(2, Run(f, 10).Count)
         Finally
             StopMain(f)
         End Try

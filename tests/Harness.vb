@@ -76,9 +76,21 @@ Public Module Harness
 
     ''' <summary>Runs the data-check tick with its query due, and returns every line written so far.</summary>
     Public Function Poll(f As CalteRen.frmMain) As List(Of String)
+        DueTick(f)
+        Return Collected()
+    End Function
+
+    Public Sub DueTick(f As CalteRen.frmMain)
         Heartbeat(f, CInt(Now.DayOfWeek) + 89, Dir)
         f.TheConnection.nextquerydatetime = Now.AddSeconds(-1)
         CallPrivate(f, "tmrdatacheck_Tick", f, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>Runs act while another program holds w_db_DatabaseCDR.tmp open, and returns every line written so far.</summary>
+    Public Function WhileOutputLocked(act As Action) As List(Of String)
+        Using locked As New FileStream(Path.Combine(Dir, "w_db_DatabaseCDR.tmp"), FileMode.Append, FileAccess.Write, FileShare.None)
+            act()
+        End Using
         Return Collected()
     End Function
 

@@ -55,6 +55,7 @@ Public Class HostExchangeTests
         f.Dispose()
 
         File.AppendAllText(Path.Combine(Dir, "LastData.tis"), "only|three|fields" & vbCrLf)
+        File.WriteAllText(Path.Combine(Dir, "LastData.tis"), "9|not a date|z|not a date" & vbCrLf & File.ReadAllText(Path.Combine(Dir, "LastData.tis")))
         WriteSettings(3, "3306", "pbx", "cdr", "u", "p")
         Dim g = StartMain()
         Try

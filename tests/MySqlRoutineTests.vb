@@ -85,11 +85,7 @@ Public Class MySqlRoutineTests
             Assert.Single(Poll(f))
             MariaDb("INSERT INTO r3.cdr SELECT 2, 'c2', CLI, CLD, connect_time, 16, 'a2', 1, 7, 'k2', 8, 60, 'in2' FROM r3.cdr; INSERT INTO r3.cdr SELECT 3, 'c3', CLI, CLD, connect_time, 16, 'a3', 1, 7, 'k3', 8, 60, 'in3' FROM r3.cdr WHERE id = 1;")
             ' While another program holds the output file, no row is written and the watermark stays.
-            Using locked As New FileStream(Path.Combine(Dir, "w_db_DatabaseCDR.tmp"), FileMode.Append, FileAccess.Write, FileShare.None)
-                f.TheConnection.nextquerydatetime = Now.AddSeconds(-1)
-                CallPrivate(f, "tmrdatacheck_Tick", f, EventArgs.Empty)
-            End Using
-            Assert.Single(Collected())
+            Assert.Single(WhileOutputLocked(Sub() DueTick(f)))
             Assert.Equal("1", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Equal(3, Poll(f).Count)
         Finally
@@ -107,6 +103,10 @@ Public Class MySqlRoutineTests
             Assert.Equal({t & "," & a & ",out,12,4,OBrien Acme,201,o,SIP/1,2,60,ANS,0.30,Dial,201,5,16,"}, Poll(f))
             Assert.Equal("5", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Poll(f))
+            MariaDb("INSERT INTO r7.calls SELECT 6, calltype, client_client_ID, client_Extension_id, client_name, extension_number, flow, channel, partyid, start, answer, duration, disposion, costext, application, callerid, 'c6', hangupcause FROM r7.calls;")
+            Assert.Single(WhileOutputLocked(Sub() DueTick(f)))
+            Assert.Equal("5", File.ReadAllText("w_db_Lastid.tis"))
+            Assert.Equal(2, Poll(f).Count)
         Finally
             StopMain(f)
         End Try
@@ -125,6 +125,10 @@ Public Class MySqlRoutineTests
             Assert.StartsWith(t & "," & e & ",111,60,50,2,3,201,a.b,102,Ann,nnA,0400,c.d,0040,111,5060,222,5061,callers,1,", lines(0))
             Assert.Equal("10", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Poll(f))
+            MariaDb("INSERT INTO r8.cdr SELECT 11, calldate, callend, duration, connect_duration, progress_time, first_rtp_time, caller, caller_domain, caller_reverse, callername, callername_reverse, called, called_domain, called_reverse, sipcallerip, sipcallerport, sipcalledip, sipcalledport, whohanged, bye, lastSIPresponse_id, lastSIPresponseNum, reason_sip_cause, reason_sip_text_id, reason_q850_cause, reason_q850_text_id, sighup, dscp FROM r8.cdr;")
+            Assert.Single(WhileOutputLocked(Sub() DueTick(f)))
+            Assert.Equal("10", File.ReadAllText("w_db_Lastid.tis"))
+            Assert.Equal(2, Poll(f).Count)
         Finally
             StopMain(f)
         End Try

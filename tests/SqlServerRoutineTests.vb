@@ -57,6 +57,10 @@ Public Class SqlServerRoutineTests
             Sqlite("INSERT INTO CallEx VALUES (" & id & " + 1, '201', '0500', 'u7', '201', '7', '2026-03-01 11:00:00', 'L1');")
             Assert.Equal(CStr(CLng(id) + 1) & ",201,0500,u7,201,7,L1,2026-03-01 11:00:00,", Poll(f).Last())
             Assert.Equal(3, Poll(f).Count)
+            Sqlite("INSERT INTO CallEx VALUES (" & id & " + 2, '201', '0600', 'u7', '201', '8', '2026-03-01 12:00:00', 'L1');")
+            Assert.Equal(3, WhileOutputLocked(Sub() DueTick(f)).Count)
+            Assert.Equal(CStr(CLng(id) + 1), File.ReadAllText("w_db_Lastid.tis"))
+            Assert.Equal(4, Poll(f).Count)
         Finally
             StopMain(f)
             StopStandIn(server)
