@@ -23,7 +23,8 @@ Partial Public Class frmMain
         UpdateScreenText("Checking for Data", True)
         'check next query time
         If TheConnection.nextquerydatetime < Now Then
-            If TheConnection.IPAddress <> "127.1.1.1" And TheConnection.UserName <> "" And TheConnection.password <> "" And TheConnection.routinenumber >= 1 Then
+            ' Windows authentication needs no user name or password.
+            If TheConnection.IPAddress <> "127.1.1.1" And (TheConnection.UseWinAuth Or TheConnection.UserName <> "" And TheConnection.password <> "") And TheConnection.routinenumber >= 1 Then
                 ' Any CanProcess value other than "YES" closes the application on the next due
                 ' query. For example, the heartbeat handler sets "Heartbeat not received" after
                 ' 188 seconds with no heartbeat.

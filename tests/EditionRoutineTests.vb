@@ -30,6 +30,14 @@ Public Class EditionRoutineTests
         Try
             Assert.Empty(Poll(f))
             Assert.Contains("Cannot run this routine on Dranolia Desktop", File.ReadAllText(Path.Combine(Dir, "w_db_debug.txt")))
+            ' Routine 4 with Windows authentication, as Settings saves it, reaches the same check.
+            File.Delete(Path.Combine(Dir, "w_db_debug.txt"))
+            f.TheConnection.routinenumber = 4
+            f.TheConnection.UseWinAuth = True
+            f.TheConnection.UserName = ""
+            f.TheConnection.password = ""
+            Assert.Empty(Poll(f))
+            Assert.Contains("Cannot run this routine on Dranolia Desktop", File.ReadAllText(Path.Combine(Dir, "w_db_debug.txt")))
         Finally
             StopMain(f)
         End Try
