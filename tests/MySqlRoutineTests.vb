@@ -257,6 +257,16 @@ Public Class MySqlRoutineTests
         End Try
     End Sub
 
+    ''' <summary>The connections MariaDB holds open for the user calteren.</summary>
+    Private Shared Function ServerConnections() As Integer
+        Dim psi As New ProcessStartInfo("mariadb", "-N -e ""SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'calteren'""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p = Process.Start(psi)
+            Dim count = CInt(p.StandardOutput.ReadToEnd().Trim())
+            p.WaitForExit()
+            Return count
+        End Using
+    End Function
+
     <Fact>
     Public Sub DebugWindowShowsTableRowsAndBuffer()
         CleanFolder()
@@ -281,6 +291,14 @@ Public Class MySqlRoutineTests
             Assert.Equal(3, CType(GetPrivate(d, "lstbuffer"), ListBox).Items.Count)
             CType(GetPrivate(d, "CheckBox1"), CheckBox).Checked = True
             Assert.True(CType(GetPrivate(d, "tmrRefrresh"), Timer).Enabled)
+            ' A query that fails after the connection opened leaves no connection open at each refresh.
+            CType(GetPrivate(d, "CheckBox1"), CheckBox).Checked = False
+            f.TheConnection.tablename = "missing"
+            Dim before = ServerConnections()
+            For n = 1 To 3
+                CallPrivate(d, "GetData")
+            Next
+            Assert.InRange(ServerConnections() - before, 0, 1)
         Finally
             d.Dispose()
             StopMain(f)
