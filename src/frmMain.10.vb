@@ -408,7 +408,7 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' A # inside a text value would become one more separator when a line's # placeholders turn
-    ''' into commas, so the routines have it written as _ instead, as routine 3 does for account_id.
+    ''' into commas, so the routines have it written as _ instead.
     ''' </summary>
     Private Sub ReplaceHashInValues(ByVal table As DataTable)
         For Each row As DataRow In table.Rows

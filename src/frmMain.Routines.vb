@@ -104,7 +104,6 @@ Partial Public Class frmMain
 
                             Dim DTDateTime As DateTime
                             DTDateTime = Nothing
-                            Dim CustomerID As String
                             Dim tmpdt As Date
                             Dim datetimetemp As String
 
@@ -142,13 +141,7 @@ Partial Public Class frmMain
                             TempStr &= ds.Tables(0).Rows(i)("CLD").ToString & "#"
                             TempStr &= ds.Tables(0).Rows(i)("disconnect_cause").ToString & "#"
 
-                            CustomerID = ""
-                            CustomerID = ds.Tables(0).Rows(i)("account_id").ToString
-
-                            ' A # inside account_id would turn into an extra comma when separators
-                            ' are converted below.
-                            CustomerID = CustomerID.Replace("#", "_")
-                            TempStr &= CustomerID & "#"
+                            TempStr &= ds.Tables(0).Rows(i)("account_id").ToString & "#"
 
                             TempStr &= ds.Tables(0).Rows(i)("charged_amount").ToString & "#"
                             TempStr &= ds.Tables(0).Rows(i)("i_customer").ToString & "#"
@@ -402,28 +395,9 @@ Partial Public Class frmMain
                                     Dim datetimetemp As Date = ds.Tables(0).Rows(i)("Dateandtime")
                                     WriteToDebug("WEST DT: " & datetimetemp.ToString)
 
-                                    ' 13/01/2016 4:51:08 PM
-
-                                    Dim tmpdt As Date
-                                    ' The text is made from the date itself, so the positions
-                                    ' below hold whatever the regional date format is.
-                                    Dim datetimetemp2 As String = datetimetemp.ToString("yyyy-MM-dd HH:mm:ss")
-
-                                    WriteToDebug("tmpst " & datetimetemp2)
-
-                                    'This is an EXCELLENT example of how to manually build a date wtih Time
-                                    tmpdt = New Date(CInt(Mid(datetimetemp2, 1, 4)), CInt(Mid(datetimetemp2, 6, 2)), CInt(Mid(datetimetemp2, 9, 2)), CInt(Mid(datetimetemp2, 12, 2)), CInt(Mid(datetimetemp2, 15, 2)), CInt(Mid(datetimetemp2, 18, 2)))
-                                    ' The text above is in 24-hour form, so it holds no PM and
-                                    ' this correction does not apply.
-                                    If datetimetemp2.Contains("PM") Then
-                                        WriteToDebug("There is PM")
-                                        If tmpdt.Hour < 12 Then
-                                            tmpdt = tmpdt.AddHours(12)
-                                        End If
-                                    Else
-                                        WriteToDebug("No PM")
-                                    End If
-                                    DTDateTime = tmpdt
+                                    ' The row's own date is used, whatever the regional date format.
+                                    ' Going through the string drops any fraction of a second.
+                                    DTDateTime = CDate(datetimetemp.ToString("yyyy-MM-dd HH:mm:ss"))
 
                                     ' Dateandtime goes into the line twice: raw as the fourth
                                     ' field and formatted as the fifth.

@@ -132,6 +132,11 @@ Public Module Harness
         End Using
     End Sub
 
+    ''' <summary>Adds a copy of a MariaDB table's row under a new id.</summary>
+    Public Sub CopyRow(table As String, idColumn As String, fromId As Integer, toId As Integer)
+        MariaDb("CREATE TEMPORARY TABLE " & table & "_copy SELECT * FROM " & table & " WHERE " & idColumn & " = " & fromId & "; UPDATE " & table & "_copy SET " & idColumn & " = " & toId & "; INSERT INTO " & table & " SELECT * FROM " & table & "_copy;")
+    End Sub
+
     ''' <summary>Makes a MariaDB database anew with the given tables, for the user calteren (password secret).</summary>
     Public Sub NewMariaDb(db As String, tables As String)
         MariaDb("DROP DATABASE IF EXISTS `" & db & "`; CREATE DATABASE `" & db & "`; " &

@@ -83,7 +83,8 @@ Public Class MySqlRoutineTests
             ' A call over 10 hours old is keyed on the current time: the next poll comes a second later.
             Threading.Thread.Sleep(1100)
             Assert.Single(Poll(f))
-            MariaDb("INSERT INTO r3.cdr SELECT 2, 'c2', CLI, CLD, connect_time, 16, 'a2', 1, 7, 'k2', 8, 60, 'in2' FROM r3.cdr; INSERT INTO r3.cdr SELECT 3, 'c3', CLI, CLD, connect_time, 16, 'a3', 1, 7, 'k3', 8, 60, 'in3' FROM r3.cdr WHERE id = 1;")
+            CopyRow("r3.cdr", "id", 1, 2)
+            CopyRow("r3.cdr", "id", 1, 3)
             ' While another program holds the output file, no row is written and the watermark stays.
             Assert.Single(WhileOutputLocked(Sub() DueTick(f)))
             Assert.Equal("1", File.ReadAllText("w_db_Lastid.tis"))
@@ -103,7 +104,7 @@ Public Class MySqlRoutineTests
             Assert.Equal({t & "," & a & ",out,12,4,OBrien Acme,201,o,SIP/1,2,60,ANS,0.30,Dial,201,5,16,"}, Poll(f))
             Assert.Equal("5", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Poll(f))
-            MariaDb("INSERT INTO r7.calls SELECT 6, calltype, client_client_ID, client_Extension_id, client_name, extension_number, flow, channel, partyid, start, answer, duration, disposion, costext, application, callerid, 'c6', hangupcause FROM r7.calls;")
+            CopyRow("r7.calls", "id", 5, 6)
             Assert.Single(WhileOutputLocked(Sub() DueTick(f)))
             Assert.Equal("5", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Equal(2, Poll(f).Count)
@@ -125,7 +126,7 @@ Public Class MySqlRoutineTests
             Assert.StartsWith(t & "," & e & ",111,60,50,2,3,201,a.b,102,Ann,nnA,0400,c.d,0040,111,5060,222,5061,callers,1,", lines(0))
             Assert.Equal("10", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Single(Poll(f))
-            MariaDb("INSERT INTO r8.cdr SELECT 11, calldate, callend, duration, connect_duration, progress_time, first_rtp_time, caller, caller_domain, caller_reverse, callername, callername_reverse, called, called_domain, called_reverse, sipcallerip, sipcallerport, sipcalledip, sipcalledport, whohanged, bye, lastSIPresponse_id, lastSIPresponseNum, reason_sip_cause, reason_sip_text_id, reason_q850_cause, reason_q850_text_id, sighup, dscp FROM r8.cdr;")
+            CopyRow("r8.cdr", "ID", 10, 11)
             Assert.Single(WhileOutputLocked(Sub() DueTick(f)))
             Assert.Equal("10", File.ReadAllText("w_db_Lastid.tis"))
             Assert.Equal(2, Poll(f).Count)
