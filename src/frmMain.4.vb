@@ -94,7 +94,7 @@ Partial Public Class frmMain
             UpdateScreenText("Connected!!!", False)
         Catch ex As Exception
             sqlcon.Close()
-            UpdateScreenText("Problem getting data from MyPBX - Routine 2" & vbCrLf & "Full Exception -> " & ex.Message, True)
+            UpdateScreenText("Problem getting data from MyPBX - Routine 5" & vbCrLf & "Full Exception -> " & ex.Message, True)
             Return 0
         End Try
 
@@ -165,8 +165,8 @@ Partial Public Class frmMain
                         tmpStr &= ds.Tables(0).Rows(msc)("lastapp").ToString & "#"
                         ' Ring time is the unbilled part of the call, e.g. duration 45 and billsec
                         ' 30 give 15. If either value is not a whole number, this throws and the
-                        ' outer Catch skips the row, so nothing is written and the last collected
-                        ' id does not move.
+                        ' row's Catch skips it with a debug entry: nothing is written, and the next
+                        ' row written moves the last collected id past it.
                         Dim RingTime As Integer = CType(ds.Tables(0).Rows(msc)("duration").ToString, Integer) - CType(ds.Tables(0).Rows(msc)("billsec").ToString, Integer)
                         tmpStr &= ds.Tables(0).Rows(msc)("duration").ToString & "#"
                         tmpStr &= ds.Tables(0).Rows(msc)("billsec").ToString & "#"
@@ -202,7 +202,7 @@ Partial Public Class frmMain
                         ' reads this row and the ones after it again.
                         Exit For
                     Catch ex As Exception
-
+                        WriteToDebug("Problem in Catch R5.Ex=" & ex.Message)
                     End Try
 
                     ' This runs at rows 0, 1000, 2000 and so on, so the temp file can be moved

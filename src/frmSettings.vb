@@ -349,7 +349,7 @@ Public Class frmSettings
 
     End Sub
 
-    Private Sub cboQuerySpeed_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboQuerySpeed.SelectedIndexChanged
+    Private Sub cboQuerySpeed_SelectionChangeCommitted(sender As Object, e As EventArgs) Handles cboQuerySpeed.SelectionChangeCommitted
         Select Case cboQuerySpeed.SelectedIndex
             Case 0
                 MessageBox.Show("Please note that by using this setting you could place extra strain on your PBXs database." & vbCrLf & "It is recommended that you use the normal speed of 1 minute", "Please note!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
