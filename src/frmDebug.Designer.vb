@@ -43,7 +43,7 @@ Partial Class frmDebug
         Me.field15 = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.field16 = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.field17 = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        Me.tmrRefrresh = New System.Windows.Forms.Timer(Me.components)
+        Me.tmrRefresh = New System.Windows.Forms.Timer(Me.components)
         Me.NumericUpDown1 = New System.Windows.Forms.NumericUpDown()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.GroupBox1 = New System.Windows.Forms.GroupBox()
@@ -197,9 +197,9 @@ Partial Class frmDebug
         Me.field17.Name = "field17"
         Me.field17.ReadOnly = True
         '
-        'tmrRefrresh
+        'tmrRefresh
         '
-        Me.tmrRefrresh.Interval = 1000
+        Me.tmrRefresh.Interval = 1000
         '
         'NumericUpDown1
         '
@@ -302,7 +302,7 @@ Partial Class frmDebug
     Friend WithEvents Panel1 As Panel
     Friend WithEvents dgvDatabase As DataGridView
     Friend WithEvents CheckBox1 As CheckBox
-    Friend WithEvents tmrRefrresh As Timer
+    Friend WithEvents tmrRefresh As Timer
     Friend WithEvents field1 As DataGridViewTextBoxColumn
     Friend WithEvents field2 As DataGridViewTextBoxColumn
     Friend WithEvents field3 As DataGridViewTextBoxColumn

@@ -3,9 +3,9 @@ Public Class frmDebug
     Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox1.CheckedChanged
         ' With the 1000 ms interval, the grid reloads once a second while this is checked.
         If CheckBox1.Checked = True Then
-            tmrRefrresh.Enabled = True
+            tmrRefresh.Enabled = True
         Else
-            tmrRefrresh.Enabled = False
+            tmrRefresh.Enabled = False
         End If
     End Sub
 
@@ -21,16 +21,12 @@ Public Class frmDebug
         '=====================Read the Database for the MYSQL PBX FreePBX============================'
 
         If frmMain.TheConnection.routinenumber = 1 Then
-            Dim CDRIDNumber As String = ""
-            Dim RecordCount As Integer = 0
-            Dim UpdateValue As String = ""
             Dim SQLQuery As String = ""
 
             Dim Conn As New MySqlConnection
             Dim Cmd As New MySqlCommand
             Dim dataadapter As New MySqlDataAdapter
             Dim ds As New DataSet
-            Dim Sqlstatement As String = ""
 
             ' A backtick inside the database or table name is doubled, so each name stays one
             ' quoted identifier.
@@ -61,7 +57,7 @@ Public Class frmDebug
             Else
                 SQLQuery &= "LIMIT 0, 10 "
             End If
-            Conn.ConnectionString = "Server='" & frmMain.TheConnection.IPAddress.ToString & "'; Port=" & frmMain.TheConnection.Port.ToString.ToString & "; Database=" & frmMain.TheConnection.dbName.ToString & "; Uid=" & frmMain.TheConnection.UserName.ToString & "; Pwd=" & frmMain.TheConnection.password.ToString & ";"
+            Conn.ConnectionString = "Server='" & frmMain.TheConnection.IPAddress.ToString & "'; Port=" & frmMain.TheConnection.Port.ToString & "; Database=" & frmMain.TheConnection.dbName.ToString & "; Uid=" & frmMain.TheConnection.UserName.ToString & "; Pwd=" & frmMain.TheConnection.password.ToString & ";"
             Cmd.CommandText = SQLQuery
             Cmd.Connection = Conn
             dataadapter.SelectCommand = Cmd
@@ -77,14 +73,13 @@ Public Class frmDebug
             End Try
             Try
                 If ds.Tables("GetDataFromPBX").Rows.Count > 0 Then
-                    RecordCount = ds.Tables("GetDataFromPBX").Rows.Count
                     For i = 0 To ds.Tables(0).Rows.Count - 1
                         ' CInt throws on a null or non-numeric duration or billable. The catch
                         ' below then ends the loop, and the grid keeps only the rows added so far.
                         Dim total As Integer = CInt(ds.Tables(0).Rows(i).Item("duration").ToString) - CInt(ds.Tables(0).Rows(i).Item("billable").ToString)
                         ' Values fill columns field1 to field17 by position, so this order must
                         ' match the grid columns.
-                        dgvDatabase.Rows.Add({ds.Tables(0).Rows(i).Item("acctid").ToString, ds.Tables(0).Rows(i).Item("datetime").ToString, ds.Tables(0).Rows(i).Item("clid").ToString.ToString, ds.Tables(0).Rows(i).Item("src").ToString, ds.Tables(0).Rows(i).Item("dst").ToString, ds.Tables(0).Rows(i).Item("dcontext").ToString, ds.Tables(0).Rows(i).Item("srctrunk").ToString, ds.Tables(0).Rows(i).Item("dstrunk").ToString, ds.Tables(0).Rows(i).Item("lastapp").ToString, ds.Tables(0).Rows(i).Item("lastdata").ToString, ds.Tables(0).Rows(i).Item("duration").ToString, ds.Tables(0).Rows(i).Item("billable").ToString, ds.Tables(0).Rows(i).Item("disposition").ToString, ds.Tables(0).Rows(i).Item("amaflags").ToString, ds.Tables(0).Rows(i).Item("calltype").ToString, ds.Tables(0).Rows(i).Item("accountcode").ToString, ds.Tables(0).Rows(i).Item("uniqueid").ToString})
+                        dgvDatabase.Rows.Add({ds.Tables(0).Rows(i).Item("acctid").ToString, ds.Tables(0).Rows(i).Item("datetime").ToString, ds.Tables(0).Rows(i).Item("clid").ToString, ds.Tables(0).Rows(i).Item("src").ToString, ds.Tables(0).Rows(i).Item("dst").ToString, ds.Tables(0).Rows(i).Item("dcontext").ToString, ds.Tables(0).Rows(i).Item("srctrunk").ToString, ds.Tables(0).Rows(i).Item("dstrunk").ToString, ds.Tables(0).Rows(i).Item("lastapp").ToString, ds.Tables(0).Rows(i).Item("lastdata").ToString, ds.Tables(0).Rows(i).Item("duration").ToString, ds.Tables(0).Rows(i).Item("billable").ToString, ds.Tables(0).Rows(i).Item("disposition").ToString, ds.Tables(0).Rows(i).Item("amaflags").ToString, ds.Tables(0).Rows(i).Item("calltype").ToString, ds.Tables(0).Rows(i).Item("accountcode").ToString, ds.Tables(0).Rows(i).Item("uniqueid").ToString})
                     Next
                 End If
             Catch ex As Exception
@@ -97,16 +92,12 @@ Public Class frmDebug
         '=====================Read the Database for the MYSQL PBX Asterisk============================'
 
         If frmMain.TheConnection.routinenumber = 2 Then
-            Dim CDRIDNumber As String = ""
-            Dim RecordCount As Integer = 0
-            Dim UpdateValue As String = ""
             Dim SQLQuery As String = ""
 
             Dim Conn As New MySqlConnection
             Dim Cmd As New MySqlCommand
             Dim dataadapter As New MySqlDataAdapter
             Dim ds As New DataSet
-            Dim Sqlstatement As String = ""
 
             SQLQuery = "SELECT calldate,clid,src,dst,dcontext,channel,dstchannel,lastapp,"
             SQLQuery &= "lastdata,duration,billsec,disposition,amaflags,accountcode,"
@@ -117,7 +108,7 @@ Public Class frmDebug
             SQLQuery &= " order by uniqueid LIMIT 0, 500 "
             ' These options let rows with zero dates in calldate fill the DataSet instead of
             ' failing the conversion to DateTime.
-            Conn.ConnectionString = "Server='" & frmMain.TheConnection.IPAddress.ToString & "'; Port=" & frmMain.TheConnection.Port.ToString.ToString & "; Database=" & frmMain.TheConnection.dbName.ToString & "; Uid=" & frmMain.TheConnection.UserName.ToString & "; Pwd=" & frmMain.TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
+            Conn.ConnectionString = "Server='" & frmMain.TheConnection.IPAddress.ToString & "'; Port=" & frmMain.TheConnection.Port.ToString & "; Database=" & frmMain.TheConnection.dbName.ToString & "; Uid=" & frmMain.TheConnection.UserName.ToString & "; Pwd=" & frmMain.TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
             Cmd.CommandText = SQLQuery
             Cmd.Connection = Conn
             dataadapter.SelectCommand = Cmd
@@ -131,10 +122,9 @@ Public Class frmDebug
             End Try
             Try
                 If ds.Tables("GetDataFromPBX").Rows.Count > 0 Then
-                    RecordCount = ds.Tables("GetDataFromPBX").Rows.Count
                     For i = 0 To ds.Tables(0).Rows.Count - 1
                         Dim total As Integer = CInt(ds.Tables(0).Rows(i).Item("duration").ToString) - CInt(ds.Tables(0).Rows(i).Item("billsec").ToString)
-                        dgvDatabase.Rows.Add({ds.Tables(0).Rows(i).Item("calldate").ToString, ds.Tables(0).Rows(i).Item("clid").ToString, ds.Tables(0).Rows(i).Item("src").ToString, ds.Tables(0).Rows(i).Item("dst").ToString.ToString, ds.Tables(0).Rows(i).Item("dcontext").ToString, ds.Tables(0).Rows(i).Item("channel").ToString, ds.Tables(0).Rows(i).Item("dstchannel").ToString, ds.Tables(0).Rows(i).Item("lastapp").ToString, ds.Tables(0).Rows(i).Item("lastdata").ToString, ds.Tables(0).Rows(i).Item("duration").ToString, ds.Tables(0).Rows(i).Item("billsec").ToString, ds.Tables(0).Rows(i).Item("disposition").ToString, ds.Tables(0).Rows(i).Item("amaflags").ToString, ds.Tables(0).Rows(i).Item("accountcode").ToString, ds.Tables(0).Rows(i).Item("uniqueid").ToString, ds.Tables(0).Rows(i).Item("userfield").ToString, "Not Used"})
+                        dgvDatabase.Rows.Add({ds.Tables(0).Rows(i).Item("calldate").ToString, ds.Tables(0).Rows(i).Item("clid").ToString, ds.Tables(0).Rows(i).Item("src").ToString, ds.Tables(0).Rows(i).Item("dst").ToString, ds.Tables(0).Rows(i).Item("dcontext").ToString, ds.Tables(0).Rows(i).Item("channel").ToString, ds.Tables(0).Rows(i).Item("dstchannel").ToString, ds.Tables(0).Rows(i).Item("lastapp").ToString, ds.Tables(0).Rows(i).Item("lastdata").ToString, ds.Tables(0).Rows(i).Item("duration").ToString, ds.Tables(0).Rows(i).Item("billsec").ToString, ds.Tables(0).Rows(i).Item("disposition").ToString, ds.Tables(0).Rows(i).Item("amaflags").ToString, ds.Tables(0).Rows(i).Item("accountcode").ToString, ds.Tables(0).Rows(i).Item("uniqueid").ToString, ds.Tables(0).Rows(i).Item("userfield").ToString, "Not Used"})
                     Next
                 End If
             Catch ex As Exception
@@ -151,7 +141,7 @@ Public Class frmDebug
             lstbuffer.Items.Add(itm.DatetimeOfCall & "| " & itm.uniqueid)
         Next
     End Sub
-    Private Sub tmrRefrresh_Tick(sender As Object, e As EventArgs) Handles tmrRefrresh.Tick
+    Private Sub tmrRefresh_Tick(sender As Object, e As EventArgs) Handles tmrRefresh.Tick
         GetData()
 
     End Sub

@@ -22,75 +22,75 @@ Partial Class frmSuper
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.btnSuper2 = New System.Windows.Forms.Button()
-        Me.chkBoxSuper1 = New System.Windows.Forms.CheckBox()
-        Me.chkBoxSuper2 = New System.Windows.Forms.CheckBox()
-        Me.chkBoxSuper3 = New System.Windows.Forms.CheckBox()
-        Me.chkBoxSuper4 = New System.Windows.Forms.CheckBox()
-        Me.chkBoxSuper5 = New System.Windows.Forms.CheckBox()
+        Me.btnClose = New System.Windows.Forms.Button()
+        Me.chkDTFormat = New System.Windows.Forms.CheckBox()
+        Me.chkWinAu = New System.Windows.Forms.CheckBox()
+        Me.chkUseAllFields = New System.Windows.Forms.CheckBox()
+        Me.chkBICOM = New System.Windows.Forms.CheckBox()
+        Me.chkDontLookForNewTable = New System.Windows.Forms.CheckBox()
         Me.lblSuper = New System.Windows.Forms.Label()
-        Me.chkBoxSuper6 = New System.Windows.Forms.CheckBox()
-        Me.chkBoxSuper7 = New System.Windows.Forms.CheckBox()
+        Me.chkQuerySpeed = New System.Windows.Forms.CheckBox()
+        Me.chkMustUseDebug = New System.Windows.Forms.CheckBox()
         Me.SuspendLayout()
         '
-        'btnSuper2
+        'btnClose
         '
-        Me.btnSuper2.Location = New System.Drawing.Point(91, 198)
-        Me.btnSuper2.Name = "btnSuper2"
-        Me.btnSuper2.Size = New System.Drawing.Size(75, 23)
-        Me.btnSuper2.TabIndex = 0
-        Me.btnSuper2.Text = "Close"
-        Me.btnSuper2.UseVisualStyleBackColor = True
+        Me.btnClose.Location = New System.Drawing.Point(91, 198)
+        Me.btnClose.Name = "btnClose"
+        Me.btnClose.Size = New System.Drawing.Size(75, 23)
+        Me.btnClose.TabIndex = 0
+        Me.btnClose.Text = "Close"
+        Me.btnClose.UseVisualStyleBackColor = True
         '
-        'chkBoxSuper1
+        'chkDTFormat
         '
-        Me.chkBoxSuper1.AutoSize = True
-        Me.chkBoxSuper1.Location = New System.Drawing.Point(12, 74)
-        Me.chkBoxSuper1.Name = "chkBoxSuper1"
-        Me.chkBoxSuper1.Size = New System.Drawing.Size(118, 17)
-        Me.chkBoxSuper1.TabIndex = 2
-        Me.chkBoxSuper1.Text = "w_db_DTFormat.tis"
-        Me.chkBoxSuper1.UseVisualStyleBackColor = True
+        Me.chkDTFormat.AutoSize = True
+        Me.chkDTFormat.Location = New System.Drawing.Point(12, 74)
+        Me.chkDTFormat.Name = "chkDTFormat"
+        Me.chkDTFormat.Size = New System.Drawing.Size(118, 17)
+        Me.chkDTFormat.TabIndex = 2
+        Me.chkDTFormat.Text = "w_db_DTFormat.tis"
+        Me.chkDTFormat.UseVisualStyleBackColor = True
         '
-        'chkBoxSuper2
+        'chkWinAu
         '
-        Me.chkBoxSuper2.AutoSize = True
-        Me.chkBoxSuper2.Location = New System.Drawing.Point(12, 97)
-        Me.chkBoxSuper2.Name = "chkBoxSuper2"
-        Me.chkBoxSuper2.Size = New System.Drawing.Size(103, 17)
-        Me.chkBoxSuper2.TabIndex = 3
-        Me.chkBoxSuper2.Text = "w_db_WinAu.tis"
-        Me.chkBoxSuper2.UseVisualStyleBackColor = True
+        Me.chkWinAu.AutoSize = True
+        Me.chkWinAu.Location = New System.Drawing.Point(12, 97)
+        Me.chkWinAu.Name = "chkWinAu"
+        Me.chkWinAu.Size = New System.Drawing.Size(103, 17)
+        Me.chkWinAu.TabIndex = 3
+        Me.chkWinAu.Text = "w_db_WinAu.tis"
+        Me.chkWinAu.UseVisualStyleBackColor = True
         '
-        'chkBoxSuper3
+        'chkUseAllFields
         '
-        Me.chkBoxSuper3.AutoSize = True
-        Me.chkBoxSuper3.Location = New System.Drawing.Point(12, 119)
-        Me.chkBoxSuper3.Name = "chkBoxSuper3"
-        Me.chkBoxSuper3.Size = New System.Drawing.Size(97, 17)
-        Me.chkBoxSuper3.TabIndex = 4
-        Me.chkBoxSuper3.Text = "UseAllFields.txt"
-        Me.chkBoxSuper3.UseVisualStyleBackColor = True
+        Me.chkUseAllFields.AutoSize = True
+        Me.chkUseAllFields.Location = New System.Drawing.Point(12, 119)
+        Me.chkUseAllFields.Name = "chkUseAllFields"
+        Me.chkUseAllFields.Size = New System.Drawing.Size(97, 17)
+        Me.chkUseAllFields.TabIndex = 4
+        Me.chkUseAllFields.Text = "UseAllFields.txt"
+        Me.chkUseAllFields.UseVisualStyleBackColor = True
         '
-        'chkBoxSuper4
+        'chkBICOM
         '
-        Me.chkBoxSuper4.AutoSize = True
-        Me.chkBoxSuper4.Location = New System.Drawing.Point(138, 74)
-        Me.chkBoxSuper4.Name = "chkBoxSuper4"
-        Me.chkBoxSuper4.Size = New System.Drawing.Size(74, 17)
-        Me.chkBoxSuper4.TabIndex = 5
-        Me.chkBoxSuper4.Text = "BICOM.txt"
-        Me.chkBoxSuper4.UseVisualStyleBackColor = True
+        Me.chkBICOM.AutoSize = True
+        Me.chkBICOM.Location = New System.Drawing.Point(138, 74)
+        Me.chkBICOM.Name = "chkBICOM"
+        Me.chkBICOM.Size = New System.Drawing.Size(74, 17)
+        Me.chkBICOM.TabIndex = 5
+        Me.chkBICOM.Text = "BICOM.txt"
+        Me.chkBICOM.UseVisualStyleBackColor = True
         '
-        'chkBoxSuper5
+        'chkDontLookForNewTable
         '
-        Me.chkBoxSuper5.AutoSize = True
-        Me.chkBoxSuper5.Location = New System.Drawing.Point(138, 97)
-        Me.chkBoxSuper5.Name = "chkBoxSuper5"
-        Me.chkBoxSuper5.Size = New System.Drawing.Size(164, 17)
-        Me.chkBoxSuper5.TabIndex = 6
-        Me.chkBoxSuper5.Text = "w_DontLookForNewTable.tis"
-        Me.chkBoxSuper5.UseVisualStyleBackColor = True
+        Me.chkDontLookForNewTable.AutoSize = True
+        Me.chkDontLookForNewTable.Location = New System.Drawing.Point(138, 97)
+        Me.chkDontLookForNewTable.Name = "chkDontLookForNewTable"
+        Me.chkDontLookForNewTable.Size = New System.Drawing.Size(164, 17)
+        Me.chkDontLookForNewTable.TabIndex = 6
+        Me.chkDontLookForNewTable.Text = "w_DontLookForNewTable.tis"
+        Me.chkDontLookForNewTable.UseVisualStyleBackColor = True
         '
         'lblSuper
         '
@@ -101,38 +101,38 @@ Partial Class frmSuper
         Me.lblSuper.TabIndex = 7
         Me.lblSuper.Text = "Select the files that you need"
         '
-        'chkBoxSuper6
+        'chkQuerySpeed
         '
-        Me.chkBoxSuper6.AutoSize = True
-        Me.chkBoxSuper6.Location = New System.Drawing.Point(138, 120)
-        Me.chkBoxSuper6.Name = "chkBoxSuper6"
-        Me.chkBoxSuper6.Size = New System.Drawing.Size(82, 17)
-        Me.chkBoxSuper6.TabIndex = 8
-        Me.chkBoxSuper6.Text = "w_db_qs.tis"
-        Me.chkBoxSuper6.UseVisualStyleBackColor = True
+        Me.chkQuerySpeed.AutoSize = True
+        Me.chkQuerySpeed.Location = New System.Drawing.Point(138, 120)
+        Me.chkQuerySpeed.Name = "chkQuerySpeed"
+        Me.chkQuerySpeed.Size = New System.Drawing.Size(82, 17)
+        Me.chkQuerySpeed.TabIndex = 8
+        Me.chkQuerySpeed.Text = "w_db_qs.tis"
+        Me.chkQuerySpeed.UseVisualStyleBackColor = True
         '
-        'chkBoxSuper7
+        'chkMustUseDebug
         '
-        Me.chkBoxSuper7.AutoSize = True
-        Me.chkBoxSuper7.Location = New System.Drawing.Point(12, 142)
-        Me.chkBoxSuper7.Name = "chkBoxSuper7"
-        Me.chkBoxSuper7.Size = New System.Drawing.Size(113, 17)
-        Me.chkBoxSuper7.TabIndex = 9
-        Me.chkBoxSuper7.Text = "MustUseDebug.tis"
-        Me.chkBoxSuper7.UseVisualStyleBackColor = True
+        Me.chkMustUseDebug.AutoSize = True
+        Me.chkMustUseDebug.Location = New System.Drawing.Point(12, 142)
+        Me.chkMustUseDebug.Name = "chkMustUseDebug"
+        Me.chkMustUseDebug.Size = New System.Drawing.Size(113, 17)
+        Me.chkMustUseDebug.TabIndex = 9
+        Me.chkMustUseDebug.Text = "MustUseDebug.tis"
+        Me.chkMustUseDebug.UseVisualStyleBackColor = True
         '
         'frmSuper
         '
         Me.ClientSize = New System.Drawing.Size(303, 261)
-        Me.Controls.Add(Me.chkBoxSuper7)
-        Me.Controls.Add(Me.chkBoxSuper6)
+        Me.Controls.Add(Me.chkMustUseDebug)
+        Me.Controls.Add(Me.chkQuerySpeed)
         Me.Controls.Add(Me.lblSuper)
-        Me.Controls.Add(Me.chkBoxSuper5)
-        Me.Controls.Add(Me.chkBoxSuper4)
-        Me.Controls.Add(Me.chkBoxSuper3)
-        Me.Controls.Add(Me.chkBoxSuper2)
-        Me.Controls.Add(Me.chkBoxSuper1)
-        Me.Controls.Add(Me.btnSuper2)
+        Me.Controls.Add(Me.chkDontLookForNewTable)
+        Me.Controls.Add(Me.chkBICOM)
+        Me.Controls.Add(Me.chkUseAllFields)
+        Me.Controls.Add(Me.chkWinAu)
+        Me.Controls.Add(Me.chkDTFormat)
+        Me.Controls.Add(Me.btnClose)
         Me.Name = "frmSuper"
         Me.ResumeLayout(False)
         Me.PerformLayout()
@@ -142,13 +142,13 @@ Partial Class frmSuper
     Friend WithEvents Button1 As System.Windows.Forms.Button
     Friend WithEvents lblBuffer As System.Windows.Forms.Label
     Friend WithEvents lstBuffer As System.Windows.Forms.ListBox
-    Friend WithEvents btnSuper2 As System.Windows.Forms.Button
-    Friend WithEvents chkBoxSuper1 As System.Windows.Forms.CheckBox
-    Friend WithEvents chkBoxSuper2 As System.Windows.Forms.CheckBox
-    Friend WithEvents chkBoxSuper3 As System.Windows.Forms.CheckBox
-    Friend WithEvents chkBoxSuper4 As System.Windows.Forms.CheckBox
-    Friend WithEvents chkBoxSuper5 As System.Windows.Forms.CheckBox
+    Friend WithEvents btnClose As System.Windows.Forms.Button
+    Friend WithEvents chkDTFormat As System.Windows.Forms.CheckBox
+    Friend WithEvents chkWinAu As System.Windows.Forms.CheckBox
+    Friend WithEvents chkUseAllFields As System.Windows.Forms.CheckBox
+    Friend WithEvents chkBICOM As System.Windows.Forms.CheckBox
+    Friend WithEvents chkDontLookForNewTable As System.Windows.Forms.CheckBox
     Friend WithEvents lblSuper As System.Windows.Forms.Label
-    Friend WithEvents chkBoxSuper6 As System.Windows.Forms.CheckBox
-    Friend WithEvents chkBoxSuper7 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkQuerySpeed As System.Windows.Forms.CheckBox
+    Friend WithEvents chkMustUseDebug As System.Windows.Forms.CheckBox
 End Class

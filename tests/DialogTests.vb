@@ -111,10 +111,10 @@ Public Class DialogTests
         Dim opened As Boolean() = Nothing
         Try
             WhenShown("frmSuper", Sub(s)
-                                      opened = {Control(Of CheckBox)(s, "chkBoxSuper2").Checked, Control(Of CheckBox)(s, "chkBoxSuper3").Checked, Control(Of CheckBox)(s, "chkBoxSuper4").Checked}
-                                      Control(Of CheckBox)(s, "chkBoxSuper4").Checked = True
-                                      Control(Of CheckBox)(s, "chkBoxSuper2").Checked = False
-                                      Control(Of Button)(s, "btnSuper2").PerformClick()
+                                      opened = {Control(Of CheckBox)(s, "chkWinAu").Checked, Control(Of CheckBox)(s, "chkUseAllFields").Checked, Control(Of CheckBox)(s, "chkBICOM").Checked}
+                                      Control(Of CheckBox)(s, "chkBICOM").Checked = True
+                                      Control(Of CheckBox)(s, "chkWinAu").Checked = False
+                                      Control(Of Button)(s, "btnClose").PerformClick()
                                   End Sub)
             CallPrivate(f, "SuperToolStripMenuItem_Click", f, EventArgs.Empty)
             Assert.Equal({True, True, False}, opened)

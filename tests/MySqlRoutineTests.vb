@@ -291,7 +291,7 @@ Public Class MySqlRoutineTests
             Assert.Equal("3", grid.Rows(0).Cells(0).Value)
             Assert.Equal(3, CType(GetPrivate(d, "lstbuffer"), ListBox).Items.Count)
             CType(GetPrivate(d, "CheckBox1"), CheckBox).Checked = True
-            Assert.True(CType(GetPrivate(d, "tmrRefrresh"), Timer).Enabled)
+            Assert.True(CType(GetPrivate(d, "tmrRefresh"), Timer).Enabled)
             ' A query that fails after the connection opened leaves no connection open at each refresh.
             CType(GetPrivate(d, "CheckBox1"), CheckBox).Checked = False
             f.TheConnection.tablename = "missing"
