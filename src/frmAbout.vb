@@ -10,7 +10,6 @@ Public Class frmAbout
         ' Replaces the XXXXXX token in the designer text with that year.
         tempText = tempText.Replace("XXXXXX", thisyear.ToString)
         lblCopyrights.Text = tempText
-        lblCopyrights.Text = tempText
         lblBuffer.Text = "There are " & frmMain.Checklist_Working.Count.ToString & " calls currently in buffer:"
         lstBuffer.Items.Clear()
         ' Adds one line per buffered call, as DateAdded|CompleteRec.

@@ -178,10 +178,6 @@ Public Class frmSettings
         End If
     End Sub
 
-    Private Sub btnTest_Click(sender As Object, e As EventArgs)
-
-    End Sub
-
     Private Function validateTheUsersData() As Boolean
         Dim foundError As Boolean
         If cboRoutineNumber.SelectedIndex <= 0 Then
@@ -345,10 +341,6 @@ Public Class frmSettings
         cboRoutineNumber.BackColor = Color.White
     End Sub
 
-    Private Sub RadioButton1_CheckedChanged(sender As Object, e As EventArgs)
-
-    End Sub
-
     Private Sub cboQuerySpeed_SelectionChangeCommitted(sender As Object, e As EventArgs) Handles cboQuerySpeed.SelectionChangeCommitted
         Select Case cboQuerySpeed.SelectedIndex
             Case 0
@@ -379,9 +371,5 @@ Public Class frmSettings
             txtusername.Enabled = True
             txtpassword.Enabled = True
         End If
-    End Sub
-
-    Private Sub txtDisplayName_TextChanged(sender As Object, e As EventArgs) Handles txtDisplayName.TextChanged
-
     End Sub
 End Class
