@@ -1,9 +1,4 @@
-Imports System.Data.Odbc
-Imports System.Data.OleDb
 Imports MySql.Data.MySqlClient
-Imports Npgsql
-Imports System.Threading
-Imports System.Net
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -20,8 +15,6 @@ Partial Public Class frmMain
         Dim cmd_MY As New MySqlCommand
         Dim da_MY As New MySqlDataAdapter
         Dim ds_MY As New DataSet
-
-        Dim LastdateCollect As String = TheConnection.LastCollectedValue
 
         Dim DND_ON As String = ""
         Dim DND_OFF As String = ""
@@ -94,7 +87,7 @@ Partial Public Class frmMain
 
         Dim strCstr As String = ""
         strCstr = "Server='" & TheConnection.IPAddress.ToString & "' "
-        strCstr &= "; Port=" & TheConnection.Port.ToString.ToString
+        strCstr &= "; Port=" & TheConnection.Port.ToString
         strCstr &= "; Database=" & TheConnection.dbName.ToString
         strCstr &= "; Uid=" & TheConnection.UserName.ToString
         strCstr &= "; Pwd=" & TheConnection.password.ToString
@@ -188,7 +181,7 @@ Partial Public Class frmMain
                                 TMPDataTimestamp = CDate(ds_MY.Tables(0).Rows(zz).Item("datetime"))
                                 WriteToDebug("WEST DT: " & TMPDataTimestamp.ToString)
 
-                                Dim tmpDT As String = CStr(ds_MY.Tables(0).Rows(zz).Item("datetime").ToString)
+                                Dim tmpDT As String = ds_MY.Tables(0).Rows(zz).Item("datetime").ToString
                                 WriteToDebug("tmpst " & tmpDT)
                                 ' Reads the text by fixed positions in yyyy-MM-dd HH:mm:ss: year
                                 ' 1-4, month 6-7, day 9-10, hour 12-13, minute 15-16, second
@@ -264,11 +257,9 @@ Partial Public Class frmMain
                                         If Not My.Computer.FileSystem.DirectoryExists(Application.StartupPath & "\DND_EVENTS\") Then
                                             My.Computer.FileSystem.CreateDirectory(Application.StartupPath & "\DND_EVENTS\")
                                         End If
-                                        Dim tmpstring As String = ""
-                                        tmpstring = ds_MY.Tables(0).Rows(zz).Item("src").ToString
                                         ' Nothing means src would resolve outside DND_EVENTS, so
                                         ' no start time is stored.
-                                        Dim dndOnFile As String = GetDndEventFilePath(tmpstring)
+                                        Dim dndOnFile As String = GetDndEventFilePath(ds_MY.Tables(0).Rows(zz).Item("src").ToString)
                                         If dndOnFile IsNot Nothing Then
                                             My.Computer.FileSystem.WriteAllText(dndOnFile, currentcdrdatetime.ToString("yyyy-MM-dd HH:mm:ss"), False)
                                         End If
@@ -277,9 +268,7 @@ Partial Public Class frmMain
                                     If ds_MY.Tables(0).Rows(zz).Item("dst").ToString.Contains(DND_OFF) Then
                                         'dnd off 
                                         Dim dndStartdatetime As String = ""
-                                        Dim tmpstring As String = ""
-                                        tmpstring = ds_MY.Tables(0).Rows(zz).Item("src").ToString
-                                        Dim dndOffFile As String = GetDndEventFilePath(tmpstring)
+                                        Dim dndOffFile As String = GetDndEventFilePath(ds_MY.Tables(0).Rows(zz).Item("src").ToString)
                                         If dndOffFile IsNot Nothing AndAlso My.Computer.FileSystem.FileExists(dndOffFile) Then
                                             dndStartdatetime = My.Computer.FileSystem.ReadAllText(dndOffFile)
                                             dndStartdatetime = dndStartdatetime.Trim
@@ -345,8 +334,7 @@ Partial Public Class frmMain
                                 ' A call is a duplicate only when both uniqueid and call time
                                 ' match an entry already seen.
                                 For w = Checklist_Working.Count - 1 To 0 Step -1
-                                    Dim tmpdc2 As New DuplicateChecking
-                                    tmpdc2 = Checklist_Working.Item(w)
+                                    Dim tmpdc2 As DuplicateChecking = Checklist_Working.Item(w)
 
                                     If tmpdc2.uniqueid = tmpdc.uniqueid And tmpdc2.DatetimeOfCall = tmpdc.DatetimeOfCall Then
                                         iscalldup = True

@@ -1,5 +1,4 @@
 Imports MySql.Data.MySqlClient
-Imports Npgsql
 Imports System.Threading
 
 Partial Public Class frmMain
@@ -7,7 +6,7 @@ Partial Public Class frmMain
 
 
     Private Function GoAndCheckForData_Routine12() As Integer
-        Dim dblUpdateCount As Integer = 0
+        Dim RecordsFound As Integer = 0
         Dim strWrite As String = ""
 
         Dim sqlstrSQLString As String = ""
@@ -18,7 +17,6 @@ Partial Public Class frmMain
         Dim dts As New DataSet
 
         'Now go fetch data from source ACD_SV
-        Dim LastCDRReadFromSQL As String = TheConnection.LastCollectedValue
         'Check to see if we changed dbs, or did not have one to begin with
         If ((TheConnection.LastCollectedValue = "-1") Or (TheConnection.LastCollectedValue.Trim = "") Or TheConnection.LastCollectedValue.Contains(vbNullChar)) Then
             WriteToDebug("Found a -1 or a blank")
@@ -52,7 +50,7 @@ Partial Public Class frmMain
 
         Dim strConnString As String = ""
         strConnString = "Server='" & TheConnection.IPAddress.ToString & "' "
-        strConnString = strConnString & "; Port=" & TheConnection.Port.ToString.ToString
+        strConnString = strConnString & "; Port=" & TheConnection.Port.ToString
         strConnString = strConnString & "; Database=" & TheConnection.dbName.ToString
         strConnString = strConnString & "; Uid=" & TheConnection.UserName.ToString
         strConnString = strConnString & "; Pwd=" & TheConnection.password.ToString
@@ -105,10 +103,9 @@ Partial Public Class frmMain
         Try
             If dts.Tables("GetDataFromPBX").Rows.Count > 0 Then
 
-                dblUpdateCount = dts.Tables("GetDataFromPBX").Rows.Count
-                UpdateScreenText("Got " & dblUpdateCount.ToString & " calls", False)
-                For xx As Integer = 0 To dblUpdateCount - 1
-                    Dim blnAddToFile As Boolean = True
+                RecordsFound = dts.Tables("GetDataFromPBX").Rows.Count
+                UpdateScreenText("Got " & RecordsFound.ToString & " calls", False)
+                For xx As Integer = 0 To RecordsFound - 1
                     strWrite = ""
                     'Check colum count
                     If (dts.Tables("GetDataFromPBX").Columns.Count >= 16) Then
@@ -183,15 +180,14 @@ Partial Public Class frmMain
                                 ' and that value is what the duplicate check compares.
                                 CheckingRec.DatetimeOfCall = DTCallTmp
                                 CheckingRec.CompleteRec = strWrite
-                                Dim UniqueBlock As Boolean = False
+                                Dim AlreadySent As Boolean = False
                                 For xv As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                    Dim tmpCheck As New DuplicateChecking
-                                    tmpCheck = Checklist_Working(xv)
+                                    Dim tmpCheck As DuplicateChecking = Checklist_Working(xv)
                                     ' A record is a repeat only when both the id and the parsed
                                     ' call time match. If the time failed to parse, both sides
                                     ' hold the default Date, so the id alone decides.
                                     If (tmpCheck.uniqueid = CheckingRec.uniqueid And tmpCheck.DatetimeOfCall = CheckingRec.DatetimeOfCall) Then
-                                        UniqueBlock = True
+                                        AlreadySent = True
                                     End If
                                 Next
 
@@ -213,7 +209,7 @@ Partial Public Class frmMain
                                     End Try
                                 End If
                                 'Only add the db record if we got something unique 
-                                If UniqueBlock = False Then
+                                If AlreadySent = False Then
                                     ' DateAdded sets the eviction order used when the buffer is
                                     ' full.
                                     '*************************************************************************************************
@@ -221,7 +217,7 @@ Partial Public Class frmMain
                                     ' xx is zero-based and counts every fetched row, so progress
                                     ' shows at rows 0, 25, 50 and so on, including skipped ones.
                                     If xx Mod 25 = 0 Then
-                                        UpdateScreenText("Sending to Dranolia (" & xx.ToString & " of " & dblUpdateCount.ToString & ")", True)
+                                        UpdateScreenText("Sending to Dranolia (" & xx.ToString & " of " & RecordsFound.ToString & ")", True)
                                     End If
                                     ' Lines are appended in ASCII, so characters outside that
                                     ' range are written as '?'.
@@ -278,13 +274,12 @@ Partial Public Class frmMain
             CheckForFileMoving()
         Catch ex As Exception
             UpdateScreenText("Problem sending data - Routine 12" & vbNewLine & "Full Exception -> " & ex.Message, True)
-            dblUpdateCount = 0
+            RecordsFound = 0
         End Try
 
-DisplayandEnd:
         ' This is the number of rows fetched, including duplicates and non-Dial rows, not the
         ' number written. It is 0 when the connection fails.
-        Return dblUpdateCount
+        Return RecordsFound
 
     End Function
 
@@ -308,7 +303,7 @@ DisplayandEnd:
 
         Dim strConnString As String = ""
         strConnString = "Server='" & TheConnection.IPAddress.ToString & "' "
-        strConnString = strConnString & "; Port=" & TheConnection.Port.ToString.ToString
+        strConnString = strConnString & "; Port=" & TheConnection.Port.ToString
         strConnString = strConnString & "; Database=" & TheConnection.dbName.ToString
         strConnString = strConnString & "; Uid=" & TheConnection.UserName.ToString
         strConnString = strConnString & "; Pwd=" & TheConnection.password.ToString
@@ -367,7 +362,6 @@ DisplayandEnd:
         End Try
 
 
-DisplayandEnd:
         Return strReturn
 
     End Function

@@ -1,9 +1,5 @@
-Imports System
 Imports System.Threading
 Imports MySql.Data.MySqlClient
-Imports System.Collections.Generic
-Imports System.Data
-Imports System.Text
 
 
 Partial Public Class frmMain
@@ -28,8 +24,6 @@ Partial Public Class frmMain
             End If
         End If
 
-        Dim work_cmdOffset As String = TheConnection.LastCollectedValue
-
         qu = "SELECT cdr_cleaned.id, cdr_cleaned.uid, DATE_FORMAT(cdr_cleaned.Datetime,'%Y-%m-%d %H:%i:%S') Datetime, "
         qu += "cdr_cleaned.src, cdr_cleaned.dst, cdr_cleaned.srctrunk, cdr_cleaned.srcname, cdr_cleaned.dsttrunk, "
         qu += "cdr_cleaned.dstname, cdr_cleaned.call_flow, cdr_cleaned.call_flow_number, cdr_cleaned.Call_type, "
@@ -46,7 +40,7 @@ Partial Public Class frmMain
 
         Dim connstring As String = ""
         connstring = "Server='" & TheConnection.IPAddress.ToString & "' "
-        connstring += ("; Port=" & TheConnection.Port.ToString.ToString)
+        connstring += ("; Port=" & TheConnection.Port.ToString)
         connstring += "; Database=" & TheConnection.dbName.ToString
         connstring += "; Uid=" & TheConnection.UserName.ToString
         connstring += "; Pwd=" & TheConnection.password.ToString
@@ -104,7 +98,6 @@ Partial Public Class frmMain
                 LoopCount = DStemp.Tables("GetDataFromPBX").Rows.Count
                 UpdateScreenText("Got " & LoopCount.ToString & " calls", False)
                 For i As Integer = 0 To LoopCount - 1
-                    Dim InputOK As Boolean = True
                     WorkingStr = ""
                     ' Rows are skipped when the result has fewer than 16 columns. Every column
                     ' read below must exist in the SELECT.
@@ -116,7 +109,7 @@ Partial Public Class frmMain
                             Dim tmpStr As String
                             Dim tmpDT As DateTime
                             Try
-                                WorkDT = CDate((DStemp.Tables(0).Rows(i)("datetime")))
+                                WorkDT = CDate(DStemp.Tables(0).Rows(i)("datetime"))
                                 WriteToDebug("WEST DT: " & WorkDT.ToString)
                                 tmpStr = DStemp.Tables(0).Rows(i)("datetime").ToString
                                 WriteToDebug("tmpst " & tmpStr)
@@ -185,7 +178,7 @@ Partial Public Class frmMain
 
                             WriteToDebug("Formatted Working str> " & WorkingStr)
 
-                            Dim tmp_dc As New frmMain.DuplicateChecking
+                            Dim tmp_dc As New DuplicateChecking
                             tmp_dc.uniqueid = DStemp.Tables(0).Rows(i)("id").ToString
                             tmp_dc.DatetimeOfCall = TheDateTime
                             tmp_dc.CompleteRec = WorkingStr
@@ -196,8 +189,7 @@ Partial Public Class frmMain
                             ' duplicate only when both its id and its parsed call time match a
                             ' buffered entry.
                             For y As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                Dim tmpDupcheck As New DuplicateChecking
-                                tmpDupcheck = Checklist_Working(y)
+                                Dim tmpDupcheck As DuplicateChecking = Checklist_Working(y)
                                 If tmpDupcheck.uniqueid = tmp_dc.uniqueid And tmpDupcheck.DatetimeOfCall = tmp_dc.DatetimeOfCall Then
                                     dup = True
                                     WriteToDebug("Found prior record, this is a duplicate. Saved Rec>" & tmpDupcheck.uniqueid.ToString & "This Rec>" & tmp_dc.uniqueid.ToString)
@@ -289,7 +281,7 @@ Partial Public Class frmMain
 
         Dim connstring As String = ""
         connstring = "Server='" & TheConnection.IPAddress.ToString & "' "
-        connstring += ("; Port=" & TheConnection.Port.ToString.ToString)
+        connstring += ("; Port=" & TheConnection.Port.ToString)
         connstring += "; Database=" & TheConnection.dbName.ToString
         connstring += "; Uid=" & TheConnection.UserName.ToString
         connstring += "; Pwd=" & TheConnection.password.ToString
@@ -388,7 +380,7 @@ Partial Public Class frmMain
         ' The old .tis is replaced only after the .tmp file exists. With an empty buffer no .tmp
         ' is written, and the previous LastData.tis is kept.
         If My.Computer.FileSystem.FileExists(Application.StartupPath & "\LastData.tmp") Then
-            If My.Computer.FileSystem.FileExists(Application.StartupPath & "\LastData.tis") Then My.Computer.FileSystem.DeleteFile((Application.StartupPath & "\LastData.tis"))
+            If My.Computer.FileSystem.FileExists(Application.StartupPath & "\LastData.tis") Then My.Computer.FileSystem.DeleteFile(Application.StartupPath & "\LastData.tis")
             My.Computer.FileSystem.RenameFile(Application.StartupPath & "\LastData.tmp", "LastData.tis")
 
         End If
@@ -464,7 +456,6 @@ Partial Public Class frmMain
             WriteToDebug("Could not find the file")
             Exit Sub
         End If
-        Dim LoopCount As Integer = 0
         Dim qu As String = ""
 
         Dim dbConn As New MySqlConnection
@@ -489,7 +480,7 @@ Partial Public Class frmMain
 
         ' The zero-datetime options let CREATE_time values of zero load as DateTime.MinValue
         ' instead of failing the fill.
-        dbConn.ConnectionString = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Connection Timeout=300; Allow Zero Datetime=True;"
+        dbConn.ConnectionString = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Connection Timeout=300; Allow Zero Datetime=True;"
         dbComm.CommandText = qu
         dbComm.CommandTimeout = 120
         dbComm.Connection = dbConn
@@ -511,12 +502,11 @@ Partial Public Class frmMain
             If DStemp.Tables("GetTablesFromPBX").Rows.Count > 0 Then
                 Dim tmp As String = ""
                 tmp = DStemp.Tables(0).Rows(0)("TABLE_Name").ToString
-                ' A newer table name is written to w_db_TableName.tis and the settings are reread
-                ' without override. Nothing changes when the name already matches.
+                ' A newer table name is written to w_db_TableName.tis and the settings are reread.
+                ' Nothing changes when the name already matches.
                 If tmp <> TheConnection.tablename Then
                     My.Computer.FileSystem.WriteAllText("w_db_TableName.tis", tmp, False, System.Text.Encoding.ASCII)
-                    Dim DoOverride As Boolean = False
-                    ReadDBSettings(DoOverride)
+                    ReadDBSettings()
                 Else
                 End If
             End If

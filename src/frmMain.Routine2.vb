@@ -1,11 +1,6 @@
 Imports MySql.Data.MySqlClient
-Imports System.Text
 Partial Public Class frmMain
     Inherits Form
-
-#Disable Warning IDE1006 ' Naming Styles
-
-#Enable Warning IDE1006 ' Naming Styles
 
     Private Function GoAndCheckForData_Routine2() As Integer
         Dim counter As Integer = 0
@@ -17,8 +12,7 @@ Partial Public Class frmMain
         Dim comm As New MySqlCommand
         Dim da As New MySqlDataAdapter
         Dim ds As New DataSet
-        Dim em As String = ""
-        Dim CheckForCiscoHoldTransfers As Boolean = False
+        Dim CheckForDNDEvents As Boolean = False
 
         Dim DNDOn As String = ""
         Dim DNDOff As String = ""
@@ -48,9 +42,9 @@ Partial Public Class frmMain
             Catch ex As Exception
                 DNDOff = "*074"
             End Try
-            CheckForCiscoHoldTransfers = True
+            CheckForDNDEvents = True
         Else
-            CheckForCiscoHoldTransfers = False
+            CheckForDNDEvents = False
         End If
 
 
@@ -171,7 +165,7 @@ Partial Public Class frmMain
                     WriteToDebug("2UAF - Tenent List=" & Tenents)
                     If Tenents.Trim() <> "" Then
                         Try
-                            Dim ArrofTenents() As String = Tenents.Split(CType(",", Char))
+                            Dim ArrofTenents() As String = Tenents.Split(","c)
 
                             If UBound(ArrofTenents) >= 0 Then
                                 For PosWork As Integer = 0 To UBound(ArrofTenents)
@@ -339,7 +333,7 @@ Partial Public Class frmMain
                             brkLine = brkLine.Replace("#", ",")
 
                             WriteToDebug("Complete Call Rec=" & brkLine)
-                            If CheckForCiscoHoldTransfers = True Then
+                            If CheckForDNDEvents = True Then
                                 ' These are substring matches on dst. A DND-on row is not written;
                                 ' only its time is stored in a file named after src. A DND-off row
                                 ' reads that file, deletes it, and adds the seconds between the
@@ -353,11 +347,9 @@ Partial Public Class frmMain
                                         If My.Computer.FileSystem.DirectoryExists(Application.StartupPath & "\DND_EVENTS\") = False Then _
                                             My.Computer.FileSystem.CreateDirectory(Application.StartupPath & "\DND_EVENTS\")
 
-                                        Dim fn As String = ""
-                                        fn = ds.Tables(0).Rows(PosCounter).Item("src").ToString
                                         ' If src would resolve outside DND_EVENTS this is Nothing,
                                         ' and no time is stored.
-                                        Dim fp As String = GetDndEventFilePath(fn)
+                                        Dim fp As String = GetDndEventFilePath(ds.Tables(0).Rows(PosCounter).Item("src").ToString)
                                         If fp IsNot Nothing Then
                                             My.Computer.FileSystem.WriteAllText(fp, ThisDateTime.ToString("yyyy-MM-dd HH:mm:ss"), False)
                                         End If
@@ -367,9 +359,7 @@ Partial Public Class frmMain
                                     If ds.Tables(0).Rows(PosCounter).Item("dst").ToString.Contains(DNDOff) Then
                                         Dim PrevDateTime As String = ""
                                         Dim DiffBetweenOnOff As TimeSpan
-                                        Dim fn As String = ""
-                                        fn = ds.Tables(0).Rows(PosCounter).Item("src").ToString
-                                        Dim fp As String = GetDndEventFilePath(fn)
+                                        Dim fp As String = GetDndEventFilePath(ds.Tables(0).Rows(PosCounter).Item("src").ToString)
                                         If fp IsNot Nothing AndAlso My.Computer.FileSystem.FileExists(fp) Then
                                             PrevDateTime = My.Computer.FileSystem.ReadAllText(fp)
                                             PrevDateTime = PrevDateTime.Trim
@@ -449,8 +439,7 @@ Partial Public Class frmMain
                                 ' The whole list is scanned, newest first. Any match marks the
                                 ' record as already sent.
                                 For PosWork As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                    Dim WorkItem As New DuplicateChecking
-                                    WorkItem = Checklist_Working.Item(PosWork)
+                                    Dim WorkItem As DuplicateChecking = Checklist_Working.Item(PosWork)
 
                                     If WorkItem.uniqueid = TempDuplicateCheck.uniqueid And WorkItem.DatetimeOfCall = TempDuplicateCheck.DatetimeOfCall Then
                                         WriteToDebug("Found a Dup")

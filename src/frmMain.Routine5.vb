@@ -7,7 +7,7 @@ Partial Public Class frmMain
     ''' </summary>
     ''' <returns>The number of calls found</returns>
     Private Function GoAndCheckForData_Routine5() As Integer
-        Dim FolderCount As Integer = 0
+        Dim RecordsFound As Integer = 0
         Dim tmpStr As String = ""
         Dim sqlc As String = ""
         Dim sqlcon As New MySql.Data.MySqlClient.MySqlConnection
@@ -15,7 +15,6 @@ Partial Public Class frmMain
         Dim mySqlAdapter As New MySql.Data.MySqlClient.MySqlDataAdapter
 
         Dim ds As New DataSet
-        Dim dspcstr As String = ""
 
         'Before we start, check we have a initial value for LastCollectedValue in the TheConnection object
         If TheConnection.LastCollectedValue = "-1" Or TheConnection.LastCollectedValue.Trim = "" Then
@@ -28,9 +27,8 @@ Partial Public Class frmMain
         End If
 
         'Build up what we are doing.......
-        Dim Statuses As New System.Collections.Generic.List(Of Integer)
-        Dim usAF As String = ""
-        usAF = My.Computer.FileSystem.ReadAllText("UseAllFields.txt", System.Text.Encoding.ASCII).Trim
+        Dim TenantList As String = ""
+        TenantList = My.Computer.FileSystem.ReadAllText("UseAllFields.txt", System.Text.Encoding.ASCII).Trim
         WriteToDebug("Starting 5")
         sqlc = "SELECT DATE_FORMAT(calldate,'%Y-%m-%d %H:%i:%S') calldate,clid,src,dst,dcontext,channel,dstchannel,lastapp,"
         sqlc &= "lastdata,duration,billsec,disposition,amaflags,accountcode,"
@@ -43,16 +41,16 @@ Partial Public Class frmMain
 
         ' The file text is inserted as written into the tenant IN list. An empty file means calls
         ' for all tenants are collected.
-        If usAF <> "" Then
+        If TenantList <> "" Then
             sqlc &= "and  tenant in ("
-            sqlc &= usAF
+            sqlc &= TenantList
             sqlc &= ")"
         End If
         sqlc &= " order by AcctId "
 
         WriteToDebug("SQL:" & sqlc)
         Dim ConnString As String = "Server='" & TheConnection.IPAddress.ToString & "'; " & _
-                "Port=" & TheConnection.Port.ToString.ToString & "; " & _
+                "Port=" & TheConnection.Port.ToString & "; " & _
                 "Database=" & TheConnection.dbName.ToString & "; " & _
                 "Uid=" & TheConnection.UserName.ToString & "; " & _
                 "Pwd=" & TheConnection.password.ToString & "; Connection Timeout=90; "
@@ -101,12 +99,12 @@ Partial Public Class frmMain
         Try
             If ds.Tables("GetDataFromPBX").Rows.Count > 0 Then
                 'We have data!!!
-                FolderCount = ds.Tables("GetDataFromPBX").Rows.Count
-                WriteToDebug("Found:" & FolderCount.ToString)
-                UpdateScreenText("Found " & FolderCount.ToString & " calls", True)
-                For msc = 0 To FolderCount - 1
+                RecordsFound = ds.Tables("GetDataFromPBX").Rows.Count
+                WriteToDebug("Found:" & RecordsFound.ToString)
+                UpdateScreenText("Found " & RecordsFound.ToString & " calls", True)
+                For msc = 0 To RecordsFound - 1
                     tmpStr = ""
-                    WriteToDebug("Checking " & msc.ToString & " of " & FolderCount.ToString)
+                    WriteToDebug("Checking " & msc.ToString & " of " & RecordsFound.ToString)
                     Try
                         Dim datestamp As DateTime = Nothing
                         Try
@@ -221,12 +219,12 @@ Partial Public Class frmMain
             CheckForFileMoving()
         Catch ex As Exception
             UpdateScreenText("Problem sending data - Routine 5" & vbCrLf & "Full Exception -> " & ex.Message, True)
-            FolderCount = 0
+            RecordsFound = 0
         End Try
 
         ' This is the number of rows found, including rows that failed to write. It is 0 when
         ' nothing is found or the connection or processing fails.
-        Return FolderCount
+        Return RecordsFound
 
     End Function
 

@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Text
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports MySql.Data.MySqlClient
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -17,7 +14,6 @@ Partial Public Class frmMain
         Dim RecordsFound As Integer = 0
         Dim completestring As String = ""
         Dim tmpstring As String = ""
-        Dim tmpLastCollected As String = TheConnection.LastCollectedValue
         Dim cn As New MySql.Data.MySqlClient.MySqlConnection
         Dim cmd As New MySql.Data.MySqlClient.MySqlCommand
         Dim da As New MySqlDataAdapter
@@ -47,10 +43,9 @@ Partial Public Class frmMain
 
         WriteToDebug("|" & tmpstring & "|")
 
-        cn.ConnectionString = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
+        cn.ConnectionString = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
 
 
-        cmd.CommandText = tmpstring
         If TheConnection.UseWinAuth = True Then
             WriteToDebug("Using Win Auth")
             cn.ConnectionString = "Data Source=" & TheConnection.IPAddress.ToString & ";Port=" & TheConnection.Port.ToString & ";Initial Catalog=" & TheConnection.dbName.ToString & ";Persist Security Info=True;Integrated Security=SSPI"
@@ -118,8 +113,6 @@ Partial Public Class frmMain
                 WriteToDebug("Got Records - " & RecordsFound.ToString)
                 UpdateScreenText("Got " & RecordsFound.ToString & " calls", False)
                 For loopcounter As Integer = 0 To RecordsFound - 1
-                    Dim ok_tosubmit As Boolean
-                    ok_tosubmit = True
                     completestring = ""
                     'If the count is less than 5 - then no good
                     If Not d.Tables.Item("Goldtel").Columns.Count < 5 Then
@@ -336,8 +329,7 @@ Partial Public Class frmMain
                                 ' whole output line match. A row whose contents changed under the
                                 ' same Man_seq is treated as new and appended again.
                                 For loopdup As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                    Dim dp As New DuplicateChecking
-                                    dp = Checklist_Working.Item(loopdup)
+                                    Dim dp As DuplicateChecking = Checklist_Working.Item(loopdup)
                                     If dp.uniqueid = nDuplicateRecord.uniqueid And dp.CompleteRec = nDuplicateRecord.CompleteRec Then
                                         FoundDuplicate = True
                                     End If

@@ -1,8 +1,4 @@
-Imports System.Threading
-Imports System.Text
 Imports MySql.Data.MySqlClient ' ADD IN THE REFERENCE THEN YOU WILL BE ABLE TO IMPORT THIS NAMESPACE
-Imports Npgsql
-Imports System.Data.SqlClient
 
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -13,10 +9,8 @@ Partial Public Class frmMain
     ''' </summary>
     Private Function GoAndCheckForData_Routine7() As Integer
         Dim i, returnval As Integer
-        Dim LastID As String
         returnval = 0
         i = 0
-        LastID = ""
         Dim sql As String = ""
         Dim mycon As New MySqlConnection
         Dim cmd As New MySqlCommand
@@ -65,7 +59,7 @@ Partial Public Class frmMain
             WriteToDebug("SQL=" & sql)
             ' The zero-datetime options let rows with an all-zero date load instead of making Fill
             ' throw.
-            mycon.ConnectionString = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
+            mycon.ConnectionString = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
 
             cmd.CommandText = sql
 
@@ -116,7 +110,6 @@ Partial Public Class frmMain
                     i = ds.Tables("GetDataFromPBX").Rows.Count
                     UpdateScreenText("Found " & i.ToString & " calls", True)
                     For x As Integer = 0 To i - 1
-                        Dim statusOK As Boolean = True
                         Dim tempstr As String = ""
                         If (ds.Tables("GetDataFromPBX").Columns.Count >= 10) Then
                             ' Any other exception for a row than a failed write skips that row
@@ -222,12 +215,11 @@ Partial Public Class frmMain
 
                                 foundentry = False
                                 For z = Checklist_Working.Count - 1 To 0 Step -1
-                                    Dim x2 As New DuplicateChecking
-                                    x2 = Checklist_Working(z)
+                                    Dim x2 As DuplicateChecking = Checklist_Working(z)
 
                                     ' A record counts as already sent only when both the id and
                                     ' the call time match. The scan always walks the whole list.
-                                    If x2.uniqueid = tmpdupchk.uniqueid And CDate(x2.DatetimeOfCall) = CDate(tmpdupchk.DatetimeOfCall) Then
+                                    If x2.uniqueid = tmpdupchk.uniqueid And x2.DatetimeOfCall = tmpdupchk.DatetimeOfCall Then
                                         foundentry = True
                                     End If
                                 Next

@@ -50,17 +50,17 @@ Partial Public Class frmMain
 
 
         strSQL = strSQL & "FROM " & TheConnection.dbName.ToString & "." & TheConnection.tablename.ToString & " "
-        Dim HowMuch As String = ""
+        Dim DomainList As String = ""
         ' This file must exist. Its text is pasted as-is inside IN (...), so it has to be a
         ' ready-made SQL list. An empty file means every domain is collected.
-        HowMuch = My.Computer.FileSystem.ReadAllText("UseAllFields.txt", System.Text.Encoding.ASCII).Trim
+        DomainList = My.Computer.FileSystem.ReadAllText("UseAllFields.txt", System.Text.Encoding.ASCII).Trim
 
         ' The bound is strict, so the row already collected at LastCollectedValue is not fetched
         ' again.
         strSQL = strSQL & "Where end_epoch > " & TheConnection.LastCollectedValue & " "
-        If Not HowMuch = "" Then
+        If Not DomainList = "" Then
             strSQL = strSQL & "and  domain_name in ("
-            strSQL = strSQL & HowMuch
+            strSQL = strSQL & DomainList
             strSQL = strSQL & ")"
         End If
 
@@ -71,7 +71,7 @@ Partial Public Class frmMain
         WriteToDebug("SQL=" & strSQL)
 
 
-        connection.ConnectionString = "Server=" + TheConnection.IPAddress.ToString + "; Port=" & TheConnection.Port.ToString.ToString & "; User Id=" + TheConnection.UserName.ToString + "; Password=" + TheConnection.password.ToString + ";"
+        connection.ConnectionString = "Server=" + TheConnection.IPAddress.ToString + "; Port=" & TheConnection.Port.ToString & "; User Id=" + TheConnection.UserName.ToString + "; Password=" + TheConnection.password.ToString + ";"
 
         ' The same connection string as above, with the password masked for the log.
         WriteToDebug("ConStr=" & "Server=" + TheConnection.IPAddress.ToString + "; Port=" & TheConnection.Port.ToString & "; User Id=" + TheConnection.UserName.ToString + "; Password=****;")
@@ -123,7 +123,6 @@ Partial Public Class frmMain
                 WriteToDebug("3 - Found " & counter.ToString & " calls")
                 UpdateScreenText("Found " & counter.ToString & " calls", True)
                 For recCount As Integer = 0 To counter - 1 Step 1
-                    Dim NewRecord As Boolean = True
                     aryDatFromSQL = ""
                     ' Any row in a result with fewer columns than this is logged and not written.
                     If dset.Tables("GetDataFromPBX").Columns.Count >= 5 Then
@@ -181,8 +180,7 @@ Partial Public Class frmMain
                                 ' month at 6-7, day at 9-10, hour at 12-13, minute at 15-16,
                                 ' second at 18-19. Any other layout throws, and the raw trimmed
                                 ' text is written instead.
-                                Dim tmp_aa = New DateTime(CInt(Mid(tmp_starttime, 1, 4)), CInt(Mid(tmp_starttime, 6, 2)), CInt(Mid(tmp_starttime, 9, 2)), CInt(Mid(tmp_starttime, 12, 2)), CInt(Mid(tmp_starttime, 15, 2)), CInt(Mid(tmp_starttime, 18, 2)))
-                                TmpDateCall = tmp_aa
+                                TmpDateCall = New DateTime(CInt(Mid(tmp_starttime, 1, 4)), CInt(Mid(tmp_starttime, 6, 2)), CInt(Mid(tmp_starttime, 9, 2)), CInt(Mid(tmp_starttime, 12, 2)), CInt(Mid(tmp_starttime, 15, 2)), CInt(Mid(tmp_starttime, 18, 2)))
                                 Try
                                     ' GMTCorrect is an hour offset and may be fractional or
                                     ' negative. If it is not numeric, the time is written
@@ -314,18 +312,18 @@ Partial Public Class frmMain
         WriteToDebug("SQL= Starting now")
         Dim ActualFrom As String = ""
         Try
-            Dim tmpFixContact As Integer = 0
+            Dim CallIdTail As Integer = 0
             ' The query starts 3000 below the last CallID so recent rows are read again; the
             ' duplicate list filters them out. For example, 111111110005000 has a tail of 5000,
             ' which drops to 2000, giving 111111110002000. A tail of 3000 or less becomes 0. If
             ' parsing fails, ActualFrom stays empty.
-            tmpFixContact = CInt(Mid(TheConnection.LastCollectedValue, TheConnection.LastCollectedValue.Length - 5))
-            If tmpFixContact > 3000 Then
-                tmpFixContact = tmpFixContact - 3000
+            CallIdTail = CInt(Mid(TheConnection.LastCollectedValue, TheConnection.LastCollectedValue.Length - 5))
+            If CallIdTail > 3000 Then
+                CallIdTail = CallIdTail - 3000
             Else
-                tmpFixContact = 0
+                CallIdTail = 0
             End If
-            ActualFrom = Mid(TheConnection.LastCollectedValue, 1, TheConnection.LastCollectedValue.Length - 6) & tmpFixContact.ToString.PadLeft(6, "0"c)
+            ActualFrom = Mid(TheConnection.LastCollectedValue, 1, TheConnection.LastCollectedValue.Length - 6) & CallIdTail.ToString.PadLeft(6, "0"c)
         Catch ex As Exception
 
         End Try
@@ -404,7 +402,6 @@ Partial Public Class frmMain
                 WriteToDebug("3 - Found " & counter.ToString & " calls")
                 UpdateScreenText("Found " & counter.ToString & " calls", True)
                 For recCount As Integer = 0 To counter - 1 Step 1
-                    Dim NewRecord As Boolean = True
                     aryDatFromSQL = ""
                     If dset.Tables("GetDataFromPBX").Columns.Count >= 7 Then
                         Try
@@ -430,8 +427,7 @@ Partial Public Class frmMain
                             Try
                                 Dim tmpst = dset.Tables(0).Rows(recCount).Item("Calculated_StartedAt").ToString
                                 WriteToDebug("tmpst " & tmpst)
-                                Dim tmp_aa = New DateTime(CInt(Mid(tmpst, 1, 4)), CInt(Mid(tmpst, 6, 2)), CInt(Mid(tmpst, 9, 2)), CInt(Mid(tmpst, 12, 2)), CInt(Mid(tmpst, 15, 2)), CInt(Mid(tmpst, 18, 2)))
-                                TmpDateCall = tmp_aa
+                                TmpDateCall = New DateTime(CInt(Mid(tmpst, 1, 4)), CInt(Mid(tmpst, 6, 2)), CInt(Mid(tmpst, 9, 2)), CInt(Mid(tmpst, 12, 2)), CInt(Mid(tmpst, 15, 2)), CInt(Mid(tmpst, 18, 2)))
                                 aryDatFromSQL = aryDatFromSQL & TmpDateCall.ToString("yyyy-MM-dd HH:mm:ss") & "#"
                             Catch ex As Exception
                                 Try
@@ -466,8 +462,7 @@ Partial Public Class frmMain
                             ' A record counts as already sent only when both CallID and start time
                             ' match an entry. The whole list is scanned for every row.
                             For recUniqueCheck As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                Dim tmprec As New DuplicateChecking
-                                tmprec = Checklist_Working(recUniqueCheck)
+                                Dim tmprec As DuplicateChecking = Checklist_Working(recUniqueCheck)
                                 If tmprec.uniqueid = TempDupObject.uniqueid And tmprec.DatetimeOfCall = TempDupObject.DatetimeOfCall Then
                                     FoundDup = True
                                 End If

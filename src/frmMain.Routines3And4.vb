@@ -1,14 +1,3 @@
-Imports System.Text
-Imports Microsoft.Win32
-Imports System.Threading
-Imports System.Drawing
-Imports System.Runtime.InteropServices
-Imports MySql.Data.MySqlClient
-Imports System.Data
-Imports System.Xml
-Imports System.Windows.Forms.VisualStyles.VisualStyleElement
-
-
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
@@ -43,10 +32,10 @@ Partial Public Class frmMain
         templine &= " order by connect_time limit 1000 "
 
         connection_to_db.ConnectionString = "Server=" & TheConnection.IPAddress.ToString() &
-                                           "; Port=" & TheConnection.Port.ToString.ToString() &
+                                           "; Port=" & TheConnection.Port.ToString() &
                                            "; Database=" & TheConnection.dbName.ToString() &
                                            "; Uid=" & TheConnection.UserName.ToString() &
-                                           "; Pwd=" & TheConnection.Password.ToString() &
+                                           "; Pwd=" & TheConnection.password.ToString() &
                                            "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
 
         cmd.CommandText = templine
@@ -94,7 +83,6 @@ Partial Public Class frmMain
                 totalrows = ds.Tables("GetDataFromPBX").Rows.Count
                 UpdateScreenText("Found " & totalrows.ToString & " calls", True)
                 For i As Integer = 0 To totalrows - 1
-                    Dim saveTheCDR As Boolean = True
                     TempStr = ""
 
                     ' The query returns 13 columns. Rows are only processed when at least 10 are
@@ -164,8 +152,8 @@ Partial Public Class frmMain
 
                             WriteToDebug("TempStr:" & TempStr)
 
-                            Dim NewFortyDigitAddition As New DuplicateChecking
-                            NewFortyDigitAddition.uniqueid = ds.Tables(0).Rows(i)("ID").ToString
+                            Dim ThisCall As New DuplicateChecking
+                            ThisCall.uniqueid = ds.Tables(0).Rows(i)("ID").ToString
                             ' A failed parse leaves DTDateTime at DateTime.MinValue, and that
                             ' lands here too. This only changes the duplicate key: TempStr already
                             ' holds the original or fallback time, so the file line is unchanged.
@@ -176,17 +164,16 @@ Partial Public Class frmMain
 
                             ' Going through the string drops any fraction of a second, such as one
                             ' from Now, so the stored time is in whole seconds.
-                            NewFortyDigitAddition.DatetimeOfCall = CDate(DTDateTime.ToString("yyyy-MM-dd HH:mm:ss"))
-                            NewFortyDigitAddition.CompleteRec = TempStr
+                            ThisCall.DatetimeOfCall = CDate(DTDateTime.ToString("yyyy-MM-dd HH:mm:ss"))
+                            ThisCall.CompleteRec = TempStr
 
                             Dim AlreadyDone As Boolean = False
                             For listid As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                Dim XC As New DuplicateChecking
-                                XC = Checklist_Working(listid)
+                                Dim XC As DuplicateChecking = Checklist_Working(listid)
                                 ' A record counts as sent only when both the id and the call time
                                 ' match. The scan doesn't stop at the first match, so it always
                                 ' walks the whole list, up to gbl_MaxBuffer entries.
-                                If XC.uniqueid = NewFortyDigitAddition.uniqueid And XC.DatetimeOfCall = NewFortyDigitAddition.DatetimeOfCall Then
+                                If XC.uniqueid = ThisCall.uniqueid And XC.DatetimeOfCall = ThisCall.DatetimeOfCall Then
                                     AlreadyDone = True
                                 End If
                             Next
@@ -211,8 +198,8 @@ Partial Public Class frmMain
                                 ' or numbers are written as '?'.
                                 My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\w_db_DatabaseCDR.tmp",
                                 TempStr & vbCrLf, True, System.Text.Encoding.ASCII)
-                                NewFortyDigitAddition.DateAdded = Now
-                                Checklist_Working.Add(NewFortyDigitAddition)
+                                ThisCall.DateAdded = Now
+                                Checklist_Working.Add(ThisCall)
 
                                 UpdateScreenText("Sending To Dranolia", True)
                                 WriteToDebug("Sent data:" & TempStr)
@@ -264,7 +251,6 @@ Partial Public Class frmMain
         Dim totalrows As Integer = 0
         Dim TempStr As String = ""
         Dim templine As String = ""
-        Dim tmpstirnglastupdated As String = TheConnection.LastCollectedValue
         Dim connection_to_db As New SqlClient.SqlConnection
         Dim cmd As New SqlClient.SqlCommand
         Dim da As New SqlClient.SqlDataAdapter
@@ -331,7 +317,7 @@ Partial Public Class frmMain
                                                        + "Initial Catalog=" + TheConnection.dbName.ToString() + ";" _
                                                        + "Persist Security Info=True" _
                                                        + ";User ID=" & TheConnection.UserName & ";" _
-                                                       + "Password=" & TheConnection.Password
+                                                       + "Password=" & TheConnection.password
 
         End If
         Dim LoggedConnection As New SqlClient.SqlConnectionStringBuilder(connection_to_db.ConnectionString)
@@ -363,7 +349,6 @@ Partial Public Class frmMain
                 WriteToDebug("Got Records - " & totalrows.ToString)
                 UpdateScreenText("Got " & totalrows.ToString & " calls", False)
                 For i As Integer = 0 To totalrows - 1
-                    Dim saveTheCDR As Boolean = True
                     TempStr = ""
 
                     ' The query selects 19 columns.
@@ -436,12 +421,12 @@ Partial Public Class frmMain
                                 WriteToDebug("------ Result ---------")
                                 WriteToDebug(TempStr)
                                 WriteToDebug("--------------------")
-                                Dim NewFortyDigitAddition As New DuplicateChecking
+                                Dim ThisCall As New DuplicateChecking
                                 ' The duplicate key is the Endtime text together with
                                 ' DatetimeOfCall.
-                                NewFortyDigitAddition.uniqueid = ds.Tables(0).Rows(i)("Endtime").ToString
-                                NewFortyDigitAddition.DatetimeOfCall = DTDateTime
-                                NewFortyDigitAddition.CompleteRec = TempStr
+                                ThisCall.uniqueid = ds.Tables(0).Rows(i)("Endtime").ToString
+                                ThisCall.DatetimeOfCall = DTDateTime
+                                ThisCall.CompleteRec = TempStr
 
                                 Try
                                     ' The watermark is set 8 hours before this call's time, so
@@ -459,9 +444,8 @@ Partial Public Class frmMain
 
                                 Dim AlreadyDone As Boolean = False
                                 For listid As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                    Dim XC As New DuplicateChecking
-                                    XC = Checklist_Working(listid)
-                                    If XC.uniqueid = NewFortyDigitAddition.uniqueid And XC.DatetimeOfCall = NewFortyDigitAddition.DatetimeOfCall Then
+                                    Dim XC As DuplicateChecking = Checklist_Working(listid)
+                                    If XC.uniqueid = ThisCall.uniqueid And XC.DatetimeOfCall = ThisCall.DatetimeOfCall Then
                                         AlreadyDone = True
                                     End If
                                 Next
@@ -489,8 +473,8 @@ Partial Public Class frmMain
                                     TempStr & vbCrLf, True, System.Text.Encoding.ASCII)
                                     ' Listed only once written, so a line that could not be
                                     ' written is written when the 8 hours are read again.
-                                    NewFortyDigitAddition.DateAdded = Now
-                                    Checklist_Working.Add(NewFortyDigitAddition)
+                                    ThisCall.DateAdded = Now
+                                    Checklist_Working.Add(ThisCall)
                                     TheConnection.CallCount += 1
                                     TheConnection.lastCollected = Now
                                 End If

@@ -1,6 +1,4 @@
 Imports MySql.Data.MySqlClient
-Imports Npgsql
-Imports System.Data.OleDb
 Imports System.Globalization
 
 Partial Public Class frmMain
@@ -49,7 +47,7 @@ Partial Public Class frmMain
         Dim connstr As String
         ' The zero-datetime options let rows holding MySQL zero dates load into the DataSet
         ' instead of throwing while filling.
-        connstr = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
+        connstr = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
         oConn.ConnectionString = connstr
         oCmd.CommandText = tmpSQL
         Dim lastIdValue As Decimal
@@ -120,8 +118,6 @@ Partial Public Class frmMain
 
                 For i As Integer = 0 To iCnt - 1
 
-                    Dim NeedToCreateNewRecord As Boolean = True
-                    Dim tmpNewDat As Date
                     tmpstr = ""
 
                     ' Rows are only processed when the result has at least 10 columns. The query
@@ -269,8 +265,7 @@ Partial Public Class frmMain
                             ' This scans the whole list for every row and does not stop at the
                             ' first match, so at full size each row costs up to 30000 comparisons.
                             For mm As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                Dim inc As New DuplicateChecking
-                                inc = Checklist_Working.Item(mm)
+                                Dim inc As DuplicateChecking = Checklist_Working.Item(mm)
 
                                 'Ok now to check for the need to update the value or not
                                 If inc.uniqueid = TmpCheck.uniqueid And inc.DatetimeOfCall = TmpCheck.DatetimeOfCall Then
@@ -387,7 +382,7 @@ Partial Public Class frmMain
         WriteToDebug("SQL=" & tmpSQL)
 
         Dim connstr As String
-        connstr = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
+        connstr = "Server=" & TheConnection.IPAddress.ToString & "; Port=" & TheConnection.Port.ToString & "; Database=" & TheConnection.dbName.ToString & "; Uid=" & TheConnection.UserName.ToString & "; Pwd=" & TheConnection.password.ToString & "; Convert Zero Datetime=True; Allow Zero Datetime=True;"
         oConn.ConnectionString = connstr
         oCmd.CommandText = tmpSQL
         Dim lastIdValue As Decimal
@@ -447,8 +442,6 @@ Partial Public Class frmMain
                 UpdateScreenText("Found " & iCnt.ToString & " calls", True)
 
                 For i As Integer = 0 To iCnt - 1
-                    Dim NeedToCreateNewRecord As Boolean = True
-                    Dim tmpNewDat As Date
                     tmpstr = ""
 
                     ' The query selects 7 columns, so this check passes for every row returned.
@@ -526,8 +519,7 @@ Partial Public Class frmMain
                             AlreadySent = False
 
                             For mm As Integer = Checklist_Working.Count - 1 To 0 Step -1
-                                Dim inc As New DuplicateChecking
-                                inc = Checklist_Working.Item(mm)
+                                Dim inc As DuplicateChecking = Checklist_Working.Item(mm)
 
                                 'Ok now to check for the need to update the value or not
                                 If inc.uniqueid = TmpCheck.uniqueid And inc.DatetimeOfCall = TmpCheck.DatetimeOfCall Then

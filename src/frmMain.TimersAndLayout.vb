@@ -1,10 +1,3 @@
-Imports MySql.Data
-Imports MySql.Data.MySqlClient
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.IO
-Imports Npgsql
-
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
@@ -120,12 +113,9 @@ Partial Public Class frmMain
 
             ' Walking backwards keeps the indices of entries not yet visited valid after Remove.
             For i = Checklist_Working.Count - 1 To 0 Step -1
-                Dim dr As New DuplicateChecking
-                dr = Checklist_Working(i)
+                Dim dr As DuplicateChecking = Checklist_Working(i)
                 Try
-                    If dr.DatetimeOfCall < DateAdd(DateInterval.Hour, -8, Checklist_Working((Checklist_Working.Count - 1)).DatetimeOfCall) Then
-                        Dim removedbuffer As String = ""
-                        removedbuffer = dr.DatetimeOfCall.ToString & "," & dr.CompleteRec
+                    If dr.DatetimeOfCall < DateAdd(DateInterval.Hour, -8, Checklist_Working(Checklist_Working.Count - 1).DatetimeOfCall) Then
                         Checklist_Working.Remove(dr)
                     End If
                 Catch ex As Exception

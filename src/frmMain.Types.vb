@@ -1,6 +1,3 @@
-Imports MySql.Data.MySqlClient
-Imports Npgsql
-
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 

@@ -1,6 +1,10 @@
 Imports System.IO
 Imports System.Text
 
+''' <summary>
+''' The main form. It allows one running copy per install folder, reloads pending records from
+''' LastData.tis, reads settings from .tis files, then starts the heartbeat and data-check timers.
+''' </summary>
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
@@ -13,11 +17,6 @@ Partial Public Class frmMain
     '           -           - This table only have a Lastdate field but a Lastcompid field
     '-----------------------------------------------------------------------
     Private Const version As String = " (Ver 2026 04 A) "
-    ''' <summary>
-    ''' Shared comment for the main form class. It allows one running copy per install folder,
-    ''' reloads pending records from LastData.tis, reads settings from .tis files, then starts
-    ''' the heartbeat and data-check timers.
-    ''' </summary>
     Private Const gbl_MaxBuffer As Integer = 30000
 
     Dim LCUPresent As Boolean = False
@@ -173,7 +172,7 @@ Partial Public Class frmMain
             Try
                 ReadVal = My.Computer.FileSystem.ReadAllText("w_db_routine.tis")
                 ReadVal = ReadVal.TrimStart.TrimEnd
-                TheConnection.routinenumber = CType(ReadVal.TrimStart.TrimEnd, Integer)
+                TheConnection.routinenumber = CType(ReadVal, Integer)
             Catch ex As Exception
                 ' A routine file that can't be parsed gives -1, which matches none of the
                 ' Lastid cases below.
@@ -187,7 +186,7 @@ Partial Public Class frmMain
             Try
                 ReadVal = My.Computer.FileSystem.ReadAllText("w_db_username.tis")
                 ReadVal = ReadVal.TrimStart.TrimEnd
-                TheConnection.UserName = ReadVal.TrimStart.TrimEnd
+                TheConnection.UserName = ReadVal
             Catch ex As Exception
                 TheConnection.UserName = ""
             End Try
@@ -200,7 +199,7 @@ Partial Public Class frmMain
             Try
                 ReadVal = My.Computer.FileSystem.ReadAllText("w_db_password.tis")
                 ReadVal = ReadVal.TrimStart.TrimEnd
-                TheConnection.password = ReadVal.TrimStart.TrimEnd
+                TheConnection.password = ReadVal
             Catch ex As Exception
                 TheConnection.password = ""
             End Try
@@ -212,7 +211,7 @@ Partial Public Class frmMain
             Try
                 ReadVal = My.Computer.FileSystem.ReadAllText("w_db_dbname.tis")
                 ReadVal = ReadVal.TrimStart.TrimEnd
-                TheConnection.dbName = ReadVal.TrimStart.TrimEnd
+                TheConnection.dbName = ReadVal
             Catch ex As Exception
                 TheConnection.dbName = "Unknown"
             End Try
@@ -256,9 +255,9 @@ Partial Public Class frmMain
                         ' A failed lookup leaves an empty address.
                         ReadVal = Lookup(ReadVal)
                     End If
-                    TheConnection.IPAddress = ReadVal.TrimStart.TrimEnd
+                    TheConnection.IPAddress = ReadVal
                 Else
-                    TheConnection.IPAddress = ReadVal.TrimStart.TrimEnd
+                    TheConnection.IPAddress = ReadVal
                 End If
             Catch ex As Exception
                 TheConnection.IPAddress = "127.0.0.1"
@@ -271,7 +270,7 @@ Partial Public Class frmMain
             Try
                 ReadVal = My.Computer.FileSystem.ReadAllText("w_db_TableName.tis")
                 ReadVal = ReadVal.TrimStart.TrimEnd
-                TheConnection.tablename = ReadVal.TrimStart.TrimEnd
+                TheConnection.tablename = ReadVal
             Catch ex As Exception
                 TheConnection.tablename = "Unknown"
             End Try
@@ -284,7 +283,7 @@ Partial Public Class frmMain
             Try
                 ReadVal = My.Computer.FileSystem.ReadAllText("w_db_Port.tis")
                 ReadVal = ReadVal.TrimStart.TrimEnd
-                TheConnection.Port = ReadVal.TrimStart.TrimEnd
+                TheConnection.Port = ReadVal
             Catch ex As Exception
                 TheConnection.Port = ""
             End Try
@@ -314,7 +313,7 @@ Partial Public Class frmMain
                 If ReadVal = "" Then
                     Select Case TheConnection.routinenumber
                         Case 0
-                            TheConnection.LastCollectedValue = ReadVal.TrimStart.TrimEnd
+                            TheConnection.LastCollectedValue = ReadVal
                         Case 1
                             TheConnection.LastCollectedValue = Now.AddHours(-6).ToString("yyyy-MM-dd HH:mm:ss")
                         Case 2
@@ -346,7 +345,7 @@ Partial Public Class frmMain
                             TheConnection.LastCollectedValue = "0"
                     End Select
                 Else
-                    TheConnection.LastCollectedValue = ReadVal.TrimStart.TrimEnd
+                    TheConnection.LastCollectedValue = ReadVal
                 End If
             Catch ex As Exception
                 WriteToDebug("Exception reading last id:" & ex.Message)
@@ -456,9 +455,8 @@ Partial Public Class frmMain
         Dim WasEnabled As Boolean = tmrdatacheck.Enabled
         tmrdatacheck.Enabled = False
         frmSettings.ShowDialog()
-        Dim junkhere As Boolean = False
         ' The missing-files result is ignored here.
-        ReadDBSettings(junkhere)
+        ReadDBSettings()
         tmrdatacheck.Enabled = WasEnabled
     End Sub
 
@@ -488,7 +486,7 @@ Partial Public Class frmMain
             gblAlreadyRunning = True
         End If
 
-        Dim Fles As Boolean
+        Dim FilesMissing As Boolean
 
         If gblAlreadyRunning = True Then
             Application.Exit()
@@ -537,14 +535,13 @@ Partial Public Class frmMain
             End Try
 
             'Now we have our heading lets work out if we have settings
-            ReadDBSettings(Fles)
+            ReadDBSettings(FilesMissing)
 
             ' The settings dialog is offered only once. Startup carries on after the second
             ' read even if files are still missing.
-            If Fles = True Then
+            If FilesMissing = True Then
                 frmSettings.ShowDialog()
-                Dim junkhere As Boolean = False
-                ReadDBSettings(junkhere)
+                ReadDBSettings()
             End If
 
             UpdateScreenStats()
@@ -568,7 +565,7 @@ Partial Public Class frmMain
     ''' because they act as namespace separators in named kernel objects.
     ''' </summary>
     Private Function Create_Check_Semaphore() As Boolean
-        Dim gotSense As Boolean
+        Dim createdNew As Boolean
 
         Dim semName As String = ""
         semName = Application.StartupPath & "DranoliaHttp.exe"
@@ -576,13 +573,13 @@ Partial Public Class frmMain
         semName = semName.Replace(":", "")
         semName = semName.ToUpper
         Try
-            TheFirstSemaphore = New System.Threading.Semaphore(1, 1, semName, gotSense)
+            TheFirstSemaphore = New System.Threading.Semaphore(1, 1, semName, createdNew)
         Catch ex As Exception
 
         End Try
-        ' gotSense is true only when this call created the semaphore. If the constructor
+        ' createdNew is true only when this call created the semaphore. If the constructor
         ' throws, it stays False.
-        If gotSense = True Then
+        If createdNew = True Then
             Return True
         Else
             Return False
